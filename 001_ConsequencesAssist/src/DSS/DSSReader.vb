@@ -1,0 +1,435 @@
+Imports System
+Imports System.IO
+Imports System.Data.OleDb
+
+
+Namespace DSS
+''' <summary>
+''' this class is used to grab all data from a .dss file
+''' </summary>
+''' <remarks></remarks>
+Public Class DSSReader
+    ''' <summary>
+    ''' Wraps one DSSIO.DSSReader opened on a single file. The path, the reader and the pathname
+    ''' list are fixed when the object is built.
+    ''' </summary>
+    Private _dssFile As String
+    Private _dss As DSSIO.DSSReader
+    Private _PathNames() As String
+    
+    
+    Public ReadOnly Property BaseDSSReader As DSSIO.DSSReader
+        Get
+            Return _dss
+        End Get
+    End Property
+
+    Public ReadOnly Property PathNames() As String()
+        Get
+            Return _PathNames
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' creates a DSS reader from a filepath
+    ''' </summary>
+    ''' <param name="dssfilepath"></param>
+    ''' <remarks></remarks>
+    Sub New(ByVal dssfilepath As String)
+        _dssFile = dssfilepath
+        _dss = New DSSIO.DSSReader(_dssFile)
+        ' PathNames returns this list as it was read when the object was built. GetUniqueAParts
+        ' reads the list again instead.
+        _PathNames = _dss.GetPathnames
+    End Sub
+
+    Public Function GetPathParts(ByVal PathName As String) As String()
+        Return DSSIO.DSSReader.GetPathParts(PathName)
+    End Function
+
+    ''' <summary>
+    ''' Returns each distinct A part once, in the order it is first met across all pathnames. A file
+    ''' with no records gives an empty array.
+    ''' </summary>
+    Public Function GetUniqueAParts(Optional ByVal BPart As String = "", Optional ByVal CPart As String = "",
+                                    Optional ByVal DPart As String = "") As String()
+        Dim paths() As String
+
+        paths = _dss.GetPathnames
+        Dim parts() As String
+        Dim list As New List(Of String)
+        For i = 0 To paths.Count - 1
+            parts = DSSIO.DSSReader.GetPathParts(paths(i))
+            ' Contains matches case-sensitively, so A parts that differ only in case are kept as
+            ' separate entries.
+            If Not list.Contains(parts(0)) Then
+                list.Add(parts(0))
+            End If
+        Next
+        Return list.ToArray()
+    End Function
+
+#Region "reading"
+
+    ''' <summary>
+    ''' this function gets the data of a DSS record at the specified path.
+    ''' </summary>
+    ''' <param name="path"></param>
+    ''' <returns>datatype: "PD" paired data, "TSR" regular interval time series,"ITS" irregular interval time series</returns>
+    ''' <remarks></remarks>
+    Private Function getdatatype(ByVal dsspath As String) As String
+        Dim datatype As String = ""
+        Dim numberOfDataPoints As Integer = 0
+        ' Only the type string is returned. The point count that this call fills is thrown away.
+        _dss.PathDataType(dsspath, numberOfDataPoints, datatype)
+        Return datatype
+    End Function
+
+    Private Function createpath(ByVal apart As String, ByVal bpart As String, ByVal cpart As String,
+                                ByVal dpart As String, ByVal epart As String, ByVal fpart As String) As String
+        ' Parts are passed in order A through F.
+        Dim path As String = DSSIO.DSSReader.CombinePathParts(New String() {apart, bpart, cpart, dpart, epart, fpart})
+        Return path
+    End Function
+
+
+    ''' <summary>
+    ''' this function called the DSSio DSSreader correctly
+    ''' </summary>
+    ''' <param name="apart"></param>
+    ''' <param name="bpart"></param>
+    ''' <param name="cpart"></param>
+    ''' <param name="dpart"></param>
+    ''' <param name="epart"></param>
+    ''' <param name="fpart"></param>
+    ''' <returns></returns>
+    ''' <remarks></remarks>
+    Public Function GetDSSRecord(apart As String, bpart As String, cpart As String, dpart As String, epart As String,
+                                 fpart As String) As DSSObject
+        Dim path As String = createpath(apart, bpart, cpart, dpart, epart, fpart)
+        Return GetDSSRecord(path)
+    End Function
+
+    ''' <summary>
+    ''' this function gets the data of a DSS record at the specified path.
+    ''' </summary>
+    ''' <param name="path"></param>
+    ''' <returns>datatype: "PD" paired data, "TSR" regular interval time series,"ITS" irregular interval time series</returns>
+    ''' <remarks></remarks>
+    Public Function GetDSSRecord(path As String) As DSSObject
+        ' Values equal to this marker are treated as missing when non-null values are counted
+        ' below.
+        Const dsserror As Single = -901
+
+        Dim numberOfDataPoints As Integer = 0
+        Dim datatype As String = ""
+        Dim units As String = ""
+        Dim startDateTime As String = ""
+        Dim endDateTime As String = ""
+
+        Dim timelibrary As String = ""
+        Dim quality As String = ""
+        ' The count and type filled here size every buffer and choose the branch below.
+        _dss.PathDataType(path, numberOfDataPoints, datatype)
+
+
+        ' A VB array declared with upper bound n holds n + 1 elements, so every buffer here has
+        ' one slot more than the reported point count.
+        Dim values(numberOfDataPoints) As Single
+        Dim xvalues(numberOfDataPoints) As Single
+        Select Case datatype
+
+#Region "read Paired Data single"
+
+            ' The label carries a trailing space and must match the type string from PathDataType
+            ' exactly.
+            Case "PD "
+                _dss.ReadPairedDataSingle(path, xvalues, values, startDateTime, endDateTime, units,
+                                          datatype, quality)
+
+                ' The Single constructor copies both arrays into new Double arrays.
+                Return New PairedData(xvalues, values)
+
+#End Region
+
+#Region "read Paired Data double"
+
+            Case "PDD"
+
+
+                Dim dblvalues(numberOfDataPoints) As Double
+                Dim xdblvalues(numberOfDataPoints) As Double
+
+
+                _dss.ReadPairedDataDouble(path, xdblvalues, dblvalues, startDateTime, endDateTime,
+                                          units,
+                                          datatype, quality)
+                ' The Double constructor keeps these arrays as they are, without copying them.
+                Return New PairedData(xdblvalues, dblvalues)
+#End Region
+
+#Region "read regular interval time series"
+
+            Case "RTS"
+                ' The D part (index 3) may hold a range such as "start - end". Only the start is
+                ' kept, and the path is rebuilt with that single date.
+                Dim paths() As String = DSSIO.DSSReader.GetPathParts(path)
+                Dim edate As String = ""
+                'try to convert 
+                If paths(3).Contains("-") Then
+                    edate = Split(paths(3), "-")(0).Trim
+                Else
+                    edate = paths(3).Trim
+                End If
+                paths(3) = edate
+                ' Implicit String to Date conversion follows the current culture and throws if the
+                ' D part cannot be parsed.
+                Dim date1 As Date = edate
+                Dim path1 As String = DSSIO.DSSReader.CombinePathParts(paths)
+
+                ' This first read only serves to count non-missing values. A failed read is
+                ' swallowed and leaves the buffer zero-filled, and zeros count as non-missing.
+                Try
+                    _dss.ReadTimeSeries(path1, numberOfDataPoints, values, datatype, timelibrary)
+                Catch ex As Exception
+
+                End Try
+                ' The counter is Int16, so more than 32767 non-missing values overflows and
+                ' throws.
+                Dim NonNullValues As Int16 = 0
+
+                'count the number of not null values
+                For Each i In values
+                    If i <> dsserror Then
+                        NonNullValues += 1
+                    End If
+                Next
+                ' Minutes in one day.
+                Dim delta As Int32 = 1440
+                Dim eint As Int32 = 0
+                ' Maps the E part (index 4) to minutes per step. 1MON, 1YEAR and any unlisted
+                ' interval leave the step at 0; an unlisted one also shows a message box first.
+                Select Case paths(4)
+                    Case "1MIN"
+                        eint = 1
+                    Case "2MIN"
+                        eint = 2
+                    Case "3MIN"
+                        eint = 3
+                    Case "4MIN"
+                        eint = 4
+                    Case "5MIN"
+                        eint = 5
+                    Case "10MIN"
+                        eint = 10
+                    Case "15MIN"
+                        eint = 15
+                    Case "20MIN"
+                        eint = 20
+                    Case "30MIN"
+                        eint = 30
+                    Case "1HOUR"
+                        eint = 60
+                    Case "2HOUR"
+                        eint = 120
+                    Case "3HOUR"
+                        eint = 180
+                    Case "4HOUR"
+                        eint = 240
+                    Case "6HOUR"
+                        eint = 360
+                    Case "8HOUR"
+                        eint = 480
+                    Case "12HOUR"
+                        eint = 720
+                    Case "1DAY"
+                        eint = 1440
+                    Case "1WEEK"
+                        eint = 10080
+                    Case "1MON", "1YEAR"
+                    Case Else
+                        MsgBox(paths(4))
+                End Select
+                'first value occurs at end of the first time step
+                If NonNullValues <> 1 Then
+                    delta = delta - eint * (NonNullValues - 1)
+                End If
+                ' Both lines round delta / 60 the same way, away from zero. They must stay in step
+                ' so that hours and minutes come from the same split.
+                Dim hours As Int32 = Math.Round(delta / 60, 0, MidpointRounding.AwayFromZero) - 1
+                Dim minutes As Int32 = delta - 60 * Math.Round(delta / 60, 0, MidpointRounding.AwayFromZero)
+                ' A negative hour, from a small or negative delta, is clamped to midnight.
+                If hours < 0 Then hours = 0
+                If minutes = 0 Then
+                    minutes = 59
+                Else
+                    minutes = minutes - 1
+                End If
+                Dim bdate As Date = New DateTime(date1.Year, date1.Month, date1.Day, hours, minutes, 0)
+
+                ' Second read, using the derived start date. It overwrites the buffer filled by
+                ' the first read.
+                _dss.ReadTimeSeries(path1, bdate, numberOfDataPoints, values, datatype, timelibrary)
+
+                ' The TSR keeps this buffer, including its extra trailing slot, and uses eint as
+                ' its step in minutes.
+                Return New TSR(values, bdate, eint)
+#End Region
+
+#Region "read regular interval time series double"
+
+            ' Repeats the RTS steps line for line. A change to either branch should be made in the
+            ' other too.
+            Case "RTD"
+                Dim dblvalues(numberOfDataPoints) As Double
+                Dim paths() As String = DSSIO.DSSReader.GetPathParts(path)
+                Dim edate As String = ""
+                'try to convert 
+                If paths(3).Contains("-") Then
+                    edate = Split(paths(3), "-")(0).Trim
+                Else
+                    edate = paths(3).Trim
+                End If
+                paths(3) = edate
+                Dim date1 As Date = edate
+                Dim path1 As String = DSSIO.DSSReader.CombinePathParts(paths)
+
+                Try
+                    _dss.ReadTimeSeries(path1, numberOfDataPoints, values, datatype, timelibrary)
+                Catch ex As Exception
+
+                End Try
+                Dim NonNullValues As Int16 = 0
+
+                'count the number of not null values
+                For Each i In values
+                    If i <> dsserror Then
+                        NonNullValues += 1
+                    End If
+                Next
+                Dim delta As Int32 = 1440
+                Dim eint As Int32 = 0
+                Select Case paths(4)
+                    Case "1MIN"
+                        eint = 1
+                    Case "2MIN"
+                        eint = 2
+                    Case "3MIN"
+                        eint = 3
+                    Case "4MIN"
+                        eint = 4
+                    Case "5MIN"
+                        eint = 5
+                    Case "10MIN"
+                        eint = 10
+                    Case "15MIN"
+                        eint = 15
+                    Case "20MIN"
+                        eint = 20
+                    Case "30MIN"
+                        eint = 30
+                    Case "1HOUR"
+                        eint = 60
+                    Case "2HOUR"
+                        eint = 120
+                    Case "3HOUR"
+                        eint = 180
+                    Case "4HOUR"
+                        eint = 240
+                    Case "6HOUR"
+                        eint = 360
+                    Case "8HOUR"
+                        eint = 480
+                    Case "12HOUR"
+                        eint = 720
+                    Case "1DAY"
+                        eint = 1440
+                    Case "1WEEK"
+                        eint = 10080
+                    Case "1MON", "1YEAR"
+                    Case Else
+                        MsgBox(paths(4))
+                End Select
+                'first value occurs at end of the first time step
+                If NonNullValues <> 1 Then
+                    delta = delta - eint * (NonNullValues - 1)
+                End If
+                Dim hours As Int32 = Math.Round(delta / 60, 0, MidpointRounding.AwayFromZero) - 1
+                Dim minutes As Int32 = delta - 60 * Math.Round(delta / 60, 0, MidpointRounding.AwayFromZero)
+                If hours < 0 Then hours = 0
+                If minutes = 0 Then
+                    minutes = 59
+                Else
+                    minutes = minutes - 1
+                End If
+                Dim bdate As Date = New DateTime(date1.Year, date1.Month, date1.Day, hours, minutes, 0)
+
+                _dss.ReadTimeSeries(path1, bdate, numberOfDataPoints, values, datatype, timelibrary)
+
+                Return New TSR(values, bdate, eint)
+#End Region
+
+#Region "read irregular interval time series"
+
+            Case "ITS"
+                ' These buffers hold one slot beyond the point count. Any slot the read leaves
+                ' unfilled keeps the default Date and zero.
+                Dim itsvalues(numberOfDataPoints) As Single
+                Dim itstimes(numberOfDataPoints) As Date
+                Dim paths() As String = DSSIO.DSSReader.GetPathParts(path)
+                Dim edate As String = ""
+                'try to convert 
+                If paths(3).Contains("-") Then
+                    edate = Split(paths(3), "-")(0).Trim
+                Else
+                    edate = paths(3).Trim
+                End If
+                paths(3) = edate
+                Dim date1 As Date = edate
+                Dim path1 As String = DSSIO.DSSReader.CombinePathParts(paths)
+
+                ' A failed read is swallowed, leaving every time at the default Date and every
+                ' value at zero.
+                Try
+                    _dss.ReadTimeSeriesIrregular(path1, itsvalues, itstimes, datatype, timelibrary)
+                Catch ex As Exception
+
+                End Try
+                ' The lists are copies of the arrays, so the TSI shares no storage with these
+                ' buffers.
+                Dim timelist As List(Of Date) = itstimes.ToList
+                Dim valuelist As List(Of Single) = itsvalues.ToList
+                Return New TSI(timelist, valuelist)
+#End Region
+
+            ' ITD and any unrecognized type return Nothing, so callers must test for it.
+            Case "ITD"
+
+                Return Nothing
+
+            Case Else
+
+                Return Nothing
+        End Select
+
+    End Function
+#End Region
+
+#Region "help functions"
+
+    ''' <summary>
+    ''' Same instance as BaseDSSReader.
+    ''' </summary>
+    Public ReadOnly Property GetReader As DSSIO.DSSReader
+        Get
+            Return _dss
+        End Get
+    End Property
+
+#End Region
+
+
+End Class
+
+
+End Namespace
