@@ -7,73 +7,6 @@ using System.Text;
 
 namespace DSSIO
 {
-    #region "Enumeration variables"
-    /// <summary>
-    /// Coordinate system as defined by HEC's dss Java implementation.
-    /// </summary>
-    /// <remarks>
-    /// Coordinate Systems:
-    /// - UTM - Universal Traverse Mercator
-    /// - SPF - State Plane
-    /// </remarks>
-    public enum CoordinateSystems
-    {
-        /// <summary>
-        /// Universal Traverse Mercator coordinates.
-        /// </summary>
-        UTM,
-        /// <summary>
-        /// State Plane coordinates.
-        /// </summary>
-        SPF
-    };
-
-    /// <summary>
-    /// Horizontal datums as defined by HEC's dss Java implementation.
-    /// </summary>
-    /// <remarks>
-    /// Datums available:
-    /// - NAD27
-    /// - NAD83
-    /// - ADJUSTEDNAD27
-    /// </remarks>
-    public enum HorizontalDatums
-    {
-        /// <summary>
-        /// North American Datum 1927.
-        /// </summary>
-        NAD27,
-        /// <summary>
-        /// North American Datum 1983.
-        /// </summary>
-        NAD83,
-        /// <summary>
-        /// Adjusted Nad27
-        /// </summary>
-        ADJUSTEDNAD27
-    };
-
-    /// <summary>
-    /// Vertical datum units as defined by the HEC's JavaHECDSS API ( [[ Link | http://www.hec.usace.army.mil/software/hec-dssvue/technical_details.aspx ]] ).
-    /// </summary>
-    public enum DatumUnits
-    {
-        /// <summary>
-        /// Units are either unknown or not specified.
-        /// </summary>
-        UNKNOWN,
-        /// <summary>
-        /// Units are in feet.
-        /// </summary>
-        FEET,
-        /// <summary>
-        /// Units are in meters.
-        /// </summary>
-        METERS
-    };
-
-    #endregion
-
     /// <summary>
     /// A DSS Reader object that provides functions for reading *.dss files.
     /// </summary>
@@ -1102,23 +1035,9 @@ namespace DSSIO
         /// <param name="SupplementalInfo">String containing further information about the data.</param>
         /// <param name="TimezoneName">Specified time zone name, i.e. EDT, PDT.</param>
         /// <param name="TimezoneOffset">Time difference, independent of Daylight savings time, between the data and GMT.</param>
-        /// <param name="cs">
-        ///  Coordinate system of the data.
-        /// - 0: UTM,
-        /// - 1: SPF.
-        /// </param>
-        /// <param name="hd">
-        /// Horizontal data used at the time of collection.
-        /// - 0: NAD27,
-        /// - 1: NAD83,
-        /// - 2: ADJUSTEDNAD27.
-        /// </param>
-        /// <param name="du">
-        /// Description of the height units and the datum that that height is recorded against at the time of data collection.
-        /// - 0: UNKNOWN,
-        /// - 1: FEET,
-        /// - 2: METERS.
-        /// </param>
+        /// <param name="cs">Coordinate system of the data (see <see cref="CoordinateSystems"/>).</param>
+        /// <param name="hd">Horizontal datum used at the time of collection (see <see cref="HorizontalDatums"/>).</param>
+        /// <param name="du">Units of the coordinates (see <see cref="DatumUnits"/>).</param>
         /// <param name="CoordinateId">
         /// If applicable, a code describing the coordinate system.
         /// </param>
@@ -1227,23 +1146,9 @@ namespace DSSIO
         /// <param name="SupplementalInfo">String containing further information about the data.</param>
         /// <param name="TimezoneName">Specified time zone name, i.e. EDT, PDT.</param>
         /// <param name="TimezoneOffset">Time difference, independent of Daylight savings time, between the data and GMT.</param>
-        /// <param name="cs">
-        ///  Coordinate system of the data.
-        /// - 0: UTM,
-        /// - 1: SPF.
-        /// </param>
-        /// <param name="hd">
-        /// Horizontal data used at the time of collection.
-        /// - 0: NAD27,
-        /// - 1: NAD83,
-        /// - 2: ADJUSTEDNAD27.
-        /// </param>
-        /// <param name="du">
-        /// Description of the height units and the datum that that height is recorded against at the time of data collection.
-        /// - 0: UNKNOWN,
-        /// - 1: FEET,
-        /// - 2: METERS.
-        /// </param>
+        /// <param name="cs">Coordinate system of the data (see <see cref="CoordinateSystems"/>).</param>
+        /// <param name="hd">Horizontal datum used at the time of collection (see <see cref="HorizontalDatums"/>).</param>
+        /// <param name="du">Units of the coordinates (see <see cref="DatumUnits"/>).</param>
         /// <param name="CoordinateId">
         /// If applicable, a code describing the coordinate system.
         /// </param>
@@ -2232,7 +2137,7 @@ namespace DSSIO
                 value = values[nJulVal];
             else
             {
-                for (int z = 2; z <= nJulVal;z++)
+                for (int z = 1; z <= nJulVal;z++)
                 {
                     if (profTime <=julVal[z])
                     {
