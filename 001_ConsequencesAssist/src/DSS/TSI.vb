@@ -28,8 +28,10 @@ Namespace DSS
 
         Function GetvalueAtAnyTime(ByVal time As Date) As Single
             ' BinarySearch returns the index on an exact match and a negative bitwise complement
-            ' otherwise. The result must fit in Int16.
+            ' otherwise, which is turned into the index of the time before (0 before the first).
+            ' The result must fit in Int16.
             Dim i As Int16 = _times.BinarySearch(time)
+            If i < 0 Then i = Math.Max((Not i) - 1, 0)
             ' Only the day of the month is compared here. The branches after it compare only the
             ' hour.
             If time.Day < _times(0).Day Or time.Day > _times(_times.Count - 1).Day Then
@@ -72,8 +74,8 @@ Namespace DSS
         Private Function interpolate(ByRef time As Int32, ByRef time1 As Int32, ByRef time2 As Int32, ByRef pop1 As Int32,
                              ByRef pop2 As Int32) As Single
             ' "/" is floating division even on integers. Example: time 30, time1 0, time2 -60,
-            ' pop1 10 and pop2 20 give 10 + (-10 / 60) * 30 = 5.
-            Return (pop1 + (pop1 - pop2) / (time1 - time2) * time)
+            ' pop1 10 and pop2 20 give 10 + (10 / 60) * 30 = 15.
+            Return (pop1 + (pop2 - pop1) / (time1 - time2) * time)
         End Function
     End Class
 End Namespace
