@@ -30,6 +30,8 @@ namespace DSSIO.Tests
     {
         const string Flow = "/BASIN/GAGE1/FLOW/01JAN2000/1HOUR/OBS/";
         static readonly DateTime Start = new DateTime(2000, 1, 1);
+        // a regular value ends its interval, so the first one in January's block is at 01:00
+        static readonly DateTime FirstHour = new DateTime(2000, 1, 1, 1, 0, 0);
 
         static float[] Ramp(int n) => Enumerable.Range(0, n).Select(i => (float)i * 1.5f).ToArray();
 
@@ -38,7 +40,7 @@ namespace DSSIO.Tests
         {
             using (var w = new DSSWriter(file))
             {
-                w.WriteTimeSeriesRegular(Flow, Start, 3, Ramp(3), "CFS", "INST-VAL");
+                w.WriteTimeSeriesRegular(Flow, FirstHour, 3, Ramp(3), "CFS", "INST-VAL");
                 w.WriteTimeSeriesPaired("/BASIN/GAGE1/STAGE-FLOW///RATING/", new float[] { 1, 2 }, new float[] { 10, 20 }, "", "STAGE", "FT", "FLOW", "CFS");
             }
             Assert.True(File.Exists(file));
@@ -80,7 +82,8 @@ namespace DSSIO.Tests
                 // a blank date reads from the start of the block the D part names
                 int m = 4; float[] fromBlock = null;
                 Assert.Throws<Exception>(() => r.ReadTimeSeries(Flow, ref m, ref fromBlock, ref type, ref units));
-                Assert.Equal(new[] { -901f, -901f, 0f, 1.5f }, fromBlock);
+                // the block's first value ends its first interval: 01:00
+                Assert.Equal(new[] { -901f, 0f, 1.5f, 3f }, fromBlock);
             }
         }
 
@@ -230,8 +233,9 @@ namespace DSSIO.Tests
         {
             using (var w = new DSSWriter(file))
             {
-                w.WriteTimeSeriesRegular("/BASIN/GAGE1/FLOW//1DAY/OBS/", new DateTime(2000, 12, 30), 4, Ramp(4), "CFS", "PER-AVER");
-                w.WriteTimeSeriesRegularComplete("/BASIN/GAGE2/FLOW/01JAN2000/1DAY/OBS/", Start, new double[] { 1, 2 }, "CFS", "PER-AVER", 0, 0, "", "", TimeSpan.Zero, CoordinateSystems.None, HorizontalDatums.None, DatumUnits.None, 0);
+                // 31 Dec and 1 Jan 00:00 (2400 of 31 Dec) fall in 2000's block, 2 and 3 Jan in 2001's
+                w.WriteTimeSeriesRegular("/BASIN/GAGE1/FLOW//1DAY/OBS/", new DateTime(2000, 12, 31), 4, Ramp(4), "CFS", "PER-AVER");
+                w.WriteTimeSeriesRegularComplete("/BASIN/GAGE2/FLOW/01JAN2000/1DAY/OBS/", Start.AddDays(1), new double[] { 1, 2 }, "CFS", "PER-AVER", 0, 0, "", "", TimeSpan.Zero, CoordinateSystems.None, HorizontalDatums.None, DatumUnits.None, 0);
                 w.WriteTimeSeriesPaired("/BASIN/GAGE1/STAGE-FLOW///RATING/", new float[] { 1, 2 }, new float[] { 3, 4 }, "", "STAGE", "FT", "FLOW", "CFS");
             }
             using (var r = new DSSReader(file))
@@ -248,8 +252,8 @@ namespace DSSIO.Tests
                 r.GetTimeSeriesInfo("/BASIN/GAGE1/FLOW/01JAN2001/1DAY/OBS/", ref j1, ref m1, ref j2, ref m2, ref units, ref type, ref q, ref dbl, ref exists);
                 Assert.True(exists);
                 Assert.False(dbl);
-                Assert.Equal(new DateTime(2001, 1, 1), Time.JulianDaysToDateTime(j1).AddMinutes(m1));
-                Assert.Equal(new DateTime(2001, 1, 2), Time.JulianDaysToDateTime(j2).AddMinutes(m2));
+                Assert.Equal(new DateTime(2001, 1, 2), Time.JulianDaysToDateTime(j1).AddMinutes(m1));
+                Assert.Equal(new DateTime(2001, 1, 3), Time.JulianDaysToDateTime(j2).AddMinutes(m2));
                 r.GetTimeSeriesInfo("/BASIN/NONE/FLOW/01JAN2001/1DAY/OBS/", ref j1, ref m1, ref j2, ref m2, ref units, ref type, ref q, ref dbl, ref exists);
                 Assert.False(exists);
 
@@ -270,7 +274,7 @@ namespace DSSIO.Tests
         {
             using (var w = new DSSWriter(file))
             {
-                w.WriteTimeSeriesRegular(Flow, Start, 2, Ramp(2), "CFS", "INST-VAL");
+                w.WriteTimeSeriesRegular(Flow, FirstHour, 2, Ramp(2), "CFS", "INST-VAL");
                 w.WriteTimeSeriesPaired("/BASIN/GAGE1/STAGE-FLOW///RATING/", new float[] { 1 }, new float[] { 2 }, "", "STAGE", "FT", "FLOW", "CFS");
                 w.LoadCatalogToDataTable();
                 DataTable table = null;
@@ -295,7 +299,7 @@ namespace DSSIO.Tests
                 Assert.Equal(10, DSSReader.fortranFH);
                 using (var w = new DSSWriter(file))
                 {
-                    w.WriteTimeSeriesRegular(Flow, Start, 2, Ramp(2), "CFS", "INST-VAL");
+                    w.WriteTimeSeriesRegular(Flow, FirstHour, 2, Ramp(2), "CFS", "INST-VAL");
                     string s = ""; int level = 0, nrec = 0;
                     w.GetParameters("MLEVEL", ref s, ref level);
                     Assert.Equal(4, level);

@@ -108,7 +108,6 @@ static Rec *db_add(Db *db, const char *path, int type) {
 
 /* ---------- open files, units and messages ---------- */
 
-static char files[64][1024];
 static struct { int unit; FILE *f; } units[64];
 static int mlevel = 0, munit = 0;
 
@@ -335,9 +334,10 @@ static long long index_of(long long start, int iv, long long t) {
 
 /* ---------- opening the file an IFLTAB names ---------- */
 
+/* The caller's IFLTAB array (1200 ints) holds the open file: a mark, then its name. */
+#define IFL_OPEN 0x53534448
 static const char *ifl_file(int *ifltab) {
-    int h = ifltab ? ifltab[0] : 0;
-    return (h >= 1 && h <= 64 && files[h - 1][0]) ? files[h - 1] : NULL;
+    return (ifltab && ifltab[0] == IFL_OPEN) ? (const char *)(ifltab + 1) : NULL;
 }
 
 static int ifl_load(int *ifltab, Db *db) {
@@ -353,9 +353,11 @@ static void ifl_save(int *ifltab, Db *db) {
 
 /* ---------- regular series: storing and reading across blocks ---------- */
 
+/* A regular value stands for the interval that ends at its time, so a value on a block's first
+   midnight belongs to the block before (midnight is 2400 of the day before). */
 static Rec *regular_block(Db *db, char parts[6][PARTLEN], long long t, int iv, int type) {
     char d[16], path[400];
-    format_date(block_start(t, IVL[iv].block), d);
+    format_date(block_start(t - 1, IVL[iv].block), d);
     join_path(path, sizeof path, parts, d);
     return type ? db_add(db, path, type) : db_find(db, path);
 }
@@ -426,11 +428,11 @@ static int store_regular(int *ifltab, const char *cpath, const char *cdate, cons
     long long bend = 0;
     for (int i = 0; i < nvals; i++) {
         long long t = step(t0, iv, i);
-        if (!r || t >= bend) {
+        if (!r || t > bend) {
             r = regular_block(&db, parts, t, iv, type);
             r->type = type;
             set_meta(r, meta);
-            bend = block_next(block_start(t, IVL[iv].block), IVL[iv].block);
+            bend = block_next(block_start(t - 1, IVL[iv].block), IVL[iv].block);
         }
         regular_put(r, iv, t, dv ? dv[i] : fv[i]);
     }
@@ -440,8 +442,9 @@ static int store_regular(int *ifltab, const char *cpath, const char *cdate, cons
     return 0;
 }
 
-/* Reads nvals values from the start time (or from the start of the block the D part names when
-   the date is blank) into fv or dv; fills meta from the first record found. */
+/* Reads nvals values from the start time (or, when the date is blank, from the first value of the
+   block the D part names: the end of its first interval) into fv or dv; fills meta from the
+   first record found. */
 static int read_regular(int *ifltab, const char *cpath, const char *cdate, const char *ctime, int nvals,
                         float *fv, double *dv, Rec *first) {
     char parts[6][PARTLEN];
@@ -454,7 +457,7 @@ static int read_regular(int *ifltab, const char *cpath, const char *cdate, const
     long long t0;
     if (cdate[0] == 0 && ctime[0] == 0) {
         if (parse_date(parts[3], &jul) != 0) return 15;
-        t0 = block_start(jul * 1440LL, IVL[iv].block);
+        t0 = step(block_start(jul * 1440LL, IVL[iv].block), iv, 1);
     } else {
         if (parse_date(cdate, &jul) != 0 || (ctime[0] && parse_time(ctime, &mins) != 0)) return 15;
         t0 = align_up(jul * 1440LL + mins, iv);
@@ -777,22 +780,17 @@ void ZOPEN_(int *ifltab, char *cname, int *istat, int len) {
         Db empty = {0};
         if (db_save(fn, &empty) != 0) { *istat = -1; return; }
     }
-    for (int h = 0; h < 64; h++)
-        if (!files[h][0]) {
-            snprintf(files[h], sizeof files[h], "%s", fn);
-            ifltab[0] = h + 1;
-            *istat = 0;
-            msg(" -----DSS---ZOPEN  Existing File Opened,  File: %s", fn);
-            return;
-        }
-    *istat = -2;
+    if (strlen(fn) >= 4000) { *istat = -2; return; }
+    strcpy((char *)(ifltab + 1), fn);
+    ifltab[0] = IFL_OPEN;
+    *istat = 0;
+    msg(" -----DSS---ZOPEN  Existing File Opened,  File: %s", fn);
 }
 
 void ZCLOSE_(int *ifltab) {
     const char *fn = ifl_file(ifltab);
     if (!fn) return;
     msg(" -----DSS---ZCLOSE  File: %s", fn);
-    files[ifltab[0] - 1][0] = 0;
     ifltab[0] = 0;
 }
 

@@ -271,9 +271,10 @@ Public Class DSSReader
                 ' the first read.
                 _dss.ReadTimeSeries(path1, bdate, numberOfDataPoints, values, datatype, timelibrary)
 
-                ' The TSR keeps this buffer, including its extra trailing slot, and uses eint as
-                ' its step in minutes.
-                Return New TSR(values, bdate, eint)
+                ' bdate is one minute before the first value, so that the read starts on the next
+                ' interval boundary; the TSR starts on that boundary and uses eint as its step in
+                ' minutes.
+                Return New TSR(values, bdate.AddMinutes(1), eint)
 #End Region
 
 #Region "read regular interval time series double"
@@ -366,7 +367,7 @@ Public Class DSSReader
 
                 _dss.ReadTimeSeries(path1, bdate, numberOfDataPoints, values, datatype, timelibrary)
 
-                Return New TSR(values, bdate, eint)
+                Return New TSR(values, bdate.AddMinutes(1), eint)
 #End Region
 
 #Region "read irregular interval time series"
