@@ -11,7 +11,9 @@ Namespace API.BEA
     ''' so each call makes a fresh request.
     ''' </summary>
     Public Class Reader
-        Private Const root As String = "http://www.bea.gov/api/data"
+        ' BEA_HOST (scheme and host) points every address here at another server.
+        Private Shared ReadOnly host As String = If(Environment.GetEnvironmentVariable("BEA_HOST"), "http://www.bea.gov")
+        Private Shared ReadOnly root As String = host & "/api/data"
         Private Const USERID As String = "YOUR-BEA-USERID"
         ''' <summary>
         ''' SingleOrDefault gives Nothing when no ParamValue matches, and reading Description then
@@ -191,23 +193,23 @@ Namespace API.BEA
             Dim address As String = ""
             If tabletype = "Make" Then
                 If numberofsectors = 69 Then
-                    address = "http://www.bea.gov/industry/xls/IOMake_Before_Redefinitions_1997-2012_Summary.xlsx"
+                    address = host & "/industry/xls/IOMake_Before_Redefinitions_1997-2012_Summary.xlsx"
                 ElseIf numberofsectors = 15 Then
-                    address = "http://www.bea.gov/industry/xls/IOMake_Before_Redefinitions_1997-2012_Sector.xlsx"
+                    address = host & "/industry/xls/IOMake_Before_Redefinitions_1997-2012_Sector.xlsx"
                 End If
             ElseIf tabletype = "Use_Producer_Value" Then
                 If numberofsectors = 69 Then
-                    address = "http://www.bea.gov/industry/xls/IOUse_Before_Redefinitions_PRO_1997-2012_Summary.xlsx"
+                    address = host & "/industry/xls/IOUse_Before_Redefinitions_PRO_1997-2012_Summary.xlsx"
                 ElseIf numberofsectors = 15 Then
-                    address = "http://www.bea.gov/industry/xls/IOUse_Before_Redefinitions_PRO_1997-2012_Sector.xlsx"
+                    address = host & "/industry/xls/IOUse_Before_Redefinitions_PRO_1997-2012_Sector.xlsx"
                 End If
             ElseIf tabletype = "Use_Purchaser_Value" Then
                 ' Whatever year is passed, the 2007 sheet is read and the title reports 2007.
                 year = 2007  'This questionable max year for the Use Table is 2007
                 If numberofsectors = 69 Then
-                    address = "http://www.bea.gov/industry/xls/iouse_before_redefinitions_2007_pur_Summary.xlsx"
+                    address = host & "/industry/xls/iouse_before_redefinitions_2007_pur_Summary.xlsx"
                 ElseIf numberofsectors = 15 Then
-                    address = "http://www.bea.gov/industry/xls/IOMake_Before_Redefinitions_2007_pur_Sector.xlsx"
+                    address = host & "/industry/xls/IOMake_Before_Redefinitions_2007_pur_Sector.xlsx"
                 End If
             Else
                 Throw New Exception("Table Type: " & tabletype & " Not supported")

@@ -3,7 +3,7 @@ Imports System.Runtime.Serialization.Json
 Namespace API.BLS
     Public Class Reader
         Private Const root As String = "http://api.bls.gov/publicAPI/v1/timeseries/data/"
-        Private Const CSVRoot As String = "http://www.bls.gov/cew/data/api/"
+        Private Shared ReadOnly CSVRoot As String = If(Environment.GetEnvironmentVariable("BLS_CSV_ROOT"), "http://www.bls.gov/cew/data/api/")
         ''' <summary>
         ''' Only builds the series address and downloads nothing. "S" marks seasonally adjusted and
         ''' "U" not adjusted. The codes are joined with no separators, so each one must be passed

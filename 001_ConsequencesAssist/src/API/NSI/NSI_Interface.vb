@@ -48,10 +48,10 @@ Namespace API.NSI
             Try
                 ' The host lookup acts as a connectivity probe, and its SocketException shows the
                 ' offline message. Any other exception is ignored, and RootURL stays Nothing.
-                Dns.GetHostEntry("www.google.com")
+                Dns.GetHostEntry(If(Environment.GetEnvironmentVariable("NSI_PROBE_HOST"), "www.google.com"))
                 Dim WC As New WebClient
                 ' The returned text becomes the prefix of every request address.
-                RootURL = WC.DownloadString("http://www.nsi-links.example/fwlink/?linkid=1&type=string")
+                RootURL = WC.DownloadString(If(Environment.GetEnvironmentVariable("NSI_LINKS_URL"), "http://www.nsi-links.example/fwlink/?linkid=1&type=string"))
                 WC.Dispose()
             Catch ex As SocketException
                 MsgBox("You are not connected to the web...")
@@ -64,9 +64,9 @@ Namespace API.NSI
         End Sub
         Sub New()
             Try
-                Dns.GetHostEntry("www.google.com")
+                Dns.GetHostEntry(If(Environment.GetEnvironmentVariable("NSI_PROBE_HOST"), "www.google.com"))
                 Dim WC As New WebClient
-                RootURL = WC.DownloadString("http://www.nsi-links.example/fwlink/?linkid=1&type=string")
+                RootURL = WC.DownloadString(If(Environment.GetEnvironmentVariable("NSI_LINKS_URL"), "http://www.nsi-links.example/fwlink/?linkid=1&type=string"))
                 WC.Dispose()
             Catch ex As SocketException
                 MsgBox("You are not connected to the web...")
