@@ -160,9 +160,17 @@ namespace LifeSimGIS
                 throw new ArgumentException("The table must have one row for each feature.");
             var shapeType = features is PointFeatures ? NetTopologySuite.IO.Esri.ShapeType.Point : NetTopologySuite.IO.Esri.ShapeType.Polygon;
             var options = new ShapefileWriterOptions(shapeType);
+            // dBASE field names hold at most 10 characters: longer column names are cut, and a cut
+            // name that repeats another ends in a digit instead.
+            var fields = new Dictionary<DataColumn, string>();
             if (table != null)
                 foreach (DataColumn column in table.Columns)
-                    options.AddField(column.ColumnName, column.DataType);
+                {
+                    string name = column.ColumnName.Length <= 10 ? column.ColumnName : column.ColumnName.Substring(0, 10);
+                    for (int n = 1; fields.ContainsValue(name); n++) name = name.Substring(0, Math.Min(name.Length, 9)) + n;
+                    fields[column] = name;
+                    options.AddField(name, column.DataType);
+                }
             if (projection != null) options.Projection = projection.ToWkt();
             using (var writer = EsriShapefile.OpenWrite(_path, options))
             {
@@ -171,7 +179,7 @@ namespace LifeSimGIS
                     var attributes = new AttributesTable();
                     if (table != null)
                         foreach (DataColumn column in table.Columns)
-                            attributes.Add(column.ColumnName, table.Rows[i][column] is DBNull ? null : table.Rows[i][column]);
+                            attributes.Add(fields[column], table.Rows[i][column] is DBNull ? null : table.Rows[i][column]);
                     writer.Write(new Feature(geometries[i], attributes));
                 }
             }
