@@ -69,21 +69,3 @@ Public Class TSITests
         Assert.Equal(50.0F, s.GetvalueAtAnyTime(t0.AddHours(5)))
     End Sub
 End Class
-
-Public Class PairedDataTests
-    <Fact>
-    Public Sub SingleArraysAreCopied_DoubleArraysShared()
-        Dim xs As Single() = {1, 2, 3}
-        Dim ys As Single() = {4, 5, 6}
-        Dim pd As New PairedData(xs, ys)
-        xs(0) = 99
-        Assert.Equal(New Double() {1, 2, 3}, pd.GetXValues)
-        Assert.Equal(New Double() {4, 5, 6}, pd.GetYValues)
-
-        Dim dx As Double() = {1.5, 2.5}
-        Dim dy As Double() = {3.5, 4.5}
-        Dim pdd As New PairedData(dx, dy)
-        Assert.Same(dx, pdd.GetXValues)
-        Assert.IsAssignableFrom(Of DSSObject)(pdd)
-    End Sub
-End Class

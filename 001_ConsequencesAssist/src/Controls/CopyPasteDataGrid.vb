@@ -25,12 +25,16 @@ Namespace Controls
 
         Protected Overrides Sub OnItemsChanged(e As NotifyCollectionChangedEventArgs)
             MyBase.OnItemsChanged(e)
-            Select Case e.Action
-                Case NotifyCollectionChangedAction.Add
-                    RaiseEvent RowsAdded()
-                Case NotifyCollectionChangedAction.Remove, NotifyCollectionChangedAction.Reset
-                    RaiseEvent RowsDeleted()
-            End Select
+            If e.Action = NotifyCollectionChangedAction.Add Then RaiseEvent RowsAdded()
+        End Sub
+
+        ''' <summary>
+        ''' Raised once the user's delete has finished, outside the collection's change
+        ''' notification, so a handler may add rows back.
+        ''' </summary>
+        Protected Overrides Sub OnExecutedDelete(e As ExecutedRoutedEventArgs)
+            MyBase.OnExecutedDelete(e)
+            RaiseEvent RowsDeleted()
         End Sub
 
         Private Sub OnExecutedPaste(sender As Object, e As ExecutedRoutedEventArgs)
