@@ -78,8 +78,6 @@ namespace Microsoft.Office.Interop.Excel
         private readonly DataSet _sheets;
         internal Sheets(DataSet sheets) { _sheets = sheets; }
 
-        public int Count => _sheets.Tables.Count;
-
         public Worksheet this[object index]
         {
             get
@@ -95,8 +93,6 @@ namespace Microsoft.Office.Interop.Excel
     {
         private readonly DataTable _table;
         internal Worksheet(DataTable table) { _table = table; }
-
-        public string Name => _table.TableName;
 
         /// <summary>All cells of the sheet; index it by 1-based row and column.</summary>
         public Range Cells => new Range(_table, 1, 1);

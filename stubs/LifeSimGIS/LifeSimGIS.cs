@@ -87,8 +87,6 @@ namespace LifeSimGIS
             }
         }
 
-        public int Count => _polygons.Length;
-
         /// <summary>
         /// For each point, the index of the first polygon that holds it (its edge included), or -1.
         /// The raster size and cell arguments of the original's rasterised search are not needed.
@@ -197,18 +195,15 @@ namespace GDALAssist
 
         public bool IsEqual(Projection other) => other != null && CoordinateSystem.EqualParams(other.CoordinateSystem);
 
-        public string ToWkt() => CoordinateSystem.WKT;
+        internal string ToWkt() => CoordinateSystem.WKT;
     }
 
     /// <summary>A projection named by its EPSG code: 4326, 3857 and the WGS 84 UTM zones (326xx, 327xx).</summary>
     public class EPSGProjection : Projection
     {
         private readonly CoordinateSystem _cs;
-        public int Code { get; }
-
         public EPSGProjection(int code)
         {
-            Code = code;
             if (code == 4326) _cs = GeographicCoordinateSystem.WGS84;
             else if (code == 3857) _cs = ProjectedCoordinateSystem.WebMercator;
             else if (code > 32600 && code <= 32660) _cs = ProjectedCoordinateSystem.WGS84_UTM(code - 32600, true);
