@@ -14,11 +14,16 @@ namespace Statistics
 
         public MonotonicCurveIncreasing(float[] x, float[] y)
         {
-            if (x.Length != y.Length) throw new ArgumentException("X and Y must have the same number of values.");
-            for (int i = 1; i < x.Length; i++)
-                if (x[i] < x[i - 1]) throw new ArgumentException("X values must increase.");
+            CheckPoints(x, y.Length);
             X = x.ToList();
             Y = y.ToList();
+        }
+
+        internal static void CheckPoints(float[] x, int yCount)
+        {
+            if (x.Length != yCount) throw new ArgumentException("X and Y must have the same number of values.");
+            for (int i = 1; i < x.Length; i++)
+                if (x[i] < x[i - 1]) throw new ArgumentException("X values must increase.");
         }
 
         /// <summary>Linear interpolation between points; the end values hold beyond them.</summary>
@@ -48,9 +53,7 @@ namespace Statistics
 
         public MonotonicCurveUSingle(float[] x, ContinuousDistribution[] y)
         {
-            if (x.Length != y.Length) throw new ArgumentException("X and Y must have the same number of values.");
-            for (int i = 1; i < x.Length; i++)
-                if (x[i] < x[i - 1]) throw new ArgumentException("X values must increase.");
+            MonotonicCurveIncreasing.CheckPoints(x, y.Length);
             X = x.ToList();
             Y = y.ToList();
         }
