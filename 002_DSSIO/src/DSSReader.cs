@@ -454,13 +454,14 @@ namespace DSSIO
             List<string> foundPaths = new List<string>();
 
             // ZPLIST returns one matching path per call and advances IPos itself. The loop keeps
-            // calling until the status becomes 1, and every returned buffer is trimmed and added
-            // to the list.
+            // calling until the status becomes 1, and every returned path (NPath > 0) is trimmed
+            // and added to the list.
             while (IStat != 1)
             {
                 ZPLIST(ref IFLTAB[0], Instructions, ref IPos, CPATHs, ref NPath, ref IStat, Instructions.Length, CPATHs.Length);
                 string cpath = enc.GetString(CPATHs);
-                foundPaths.Add(cpath.Trim());
+                if (NPath > 0)
+                    foundPaths.Add(cpath.Trim());
             }
             return foundPaths.ToArray();
         }
@@ -531,10 +532,10 @@ namespace DSSIO
         public string[] GetPathnames()
         {
             // The catalog sits beside the data file with a .dsd extension. When it is missing
-            // here, CreateCatalog may have written it to tempPath instead, so that location is
-            // checked second.
+            // here or not newer than the data file (two writes can share a clock tick), CreateCatalog
+            // writes it anew, possibly to tempPath instead, so that location is checked second.
             string filename = dssDirectory + @"\" + System.IO.Path.GetFileNameWithoutExtension(fullFileName) + ".dsd";
-            if (System.IO.File.Exists(filename))
+            if (System.IO.File.Exists(filename) && System.IO.File.GetLastWriteTime(fullFileName) < System.IO.File.GetLastWriteTime(filename))
             {
                 return GetPathnames(filename);
             }
@@ -2044,6 +2045,7 @@ namespace DSSIO
                 this.CreateCatalog();
             }
 
+            CatalogTable.Clear();
             System.IO.StreamReader stRead = new System.IO.StreamReader(dssCatPath);
             string line1;
             while ((line1 = stRead.ReadLine()) != null)

@@ -20,6 +20,7 @@ namespace DSSIO
         {
             // The file name is stored before opening so the path is kept even when the open fails
             // and the constructor throws.
+            dssDirectory = System.IO.Directory.GetParent(Filename).FullName;
             fullFileName = Filename;
             System.Int32 status = 0;
 

@@ -42,6 +42,8 @@ namespace DSSIO.Tests
             {
                 w.WriteTimeSeriesRegular(Flow, FirstHour, 3, Ramp(3), "CFS", "INST-VAL");
                 w.WriteTimeSeriesPaired("/BASIN/GAGE1/STAGE-FLOW///RATING/", new float[] { 1, 2 }, new float[] { 10, 20 }, "", "STAGE", "FT", "FLOW", "CFS");
+                // the writer finds its catalog beside the file, as the reader does
+                Assert.Equal(2, w.GetPathnames().Length);
             }
             Assert.True(File.Exists(file));
             using (var r = new DSSReader(file))
@@ -50,6 +52,11 @@ namespace DSSIO.Tests
                 Assert.True(File.Exists(Path.Combine(dir, "test.dsd")));
                 Assert.Equal(r.PathNames, DSSReader.GetPathnames(Path.Combine(dir, "test.dsd")));
             }
+            // a record written after the catalog was made shows in the next reader's list
+            using (var w = new DSSWriter(file))
+                w.WriteTimeSeriesPaired("/BASIN/GAGE2/STAGE-FLOW///RATING/", new float[] { 1 }, new float[] { 5 }, "", "STAGE", "FT", "FLOW", "CFS");
+            using (var r = new DSSReader(file))
+                Assert.Contains("/BASIN/GAGE2/STAGE-FLOW///RATING/", r.PathNames);
         }
 
         [Fact]
@@ -266,6 +273,7 @@ namespace DSSIO.Tests
                 Assert.Equal(new[] { "/BASIN/GAGE2/FLOW/01JAN2000/1DAY/OBS/" }, r.GetFilteredPathNames("WHERE B=GAGE2"));
                 Assert.Equal(2, r.GetFilteredPathNames("WHERE (B)=GAGE1 AND (C)=FLOW").Length);
                 Assert.Equal(4, r.GetFilteredPathNames("").Length);
+                Assert.Empty(r.GetFilteredPathNames("WHERE B=NOWHERE"));
             }
         }
 
@@ -283,6 +291,9 @@ namespace DSSIO.Tests
                 DataRow row = table.Rows.Cast<DataRow>().Single(x => (string)x["C"] == "FLOW");
                 Assert.Equal(new object[] { "BASIN", "GAGE1", "FLOW", "01JAN2000", "1HOUR", "OBS" }, row.ItemArray.Take(6));
                 Assert.Equal(new[] { 1, 2 }, table.Rows.Cast<DataRow>().Select(x => (int)x["Row"]));
+                // a second load on the unchanged file lists each record once
+                w.LoadCatalogToDataTable();
+                Assert.Equal(2, w.CatalogTable.Rows.Count);
             }
         }
 
