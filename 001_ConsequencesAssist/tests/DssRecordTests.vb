@@ -42,8 +42,37 @@ Public Class DssRecordTests
         Assert.Equal(dayStart, tsr.getstart)
         Assert.Equal(100.0F, CSng(tsr.FindMax))
         Assert.Equal(New Date(2000, 1, 1, 15, 0, 0), tsr.FindTimeOfMax)
+        ' at its last time the series gives its last value
+        Assert.Equal(55.0, tsr.getvalue(tsr.getend))
         Dim parts = reader.GetPathParts(PathOf(reader, "FLOW"))
         Assert.IsType(Of TSR)(reader.GetDSSRecord(parts(0), parts(1), parts(2), parts(3), parts(4), parts(5)))
+    End Sub
+
+    ' A regular record starts on its first value wherever that falls in the D part's block; float
+    ' and double records alike.
+    <Theory>
+    <InlineData("1HOUR", "2000-01-10T01:00", 24, 60, False)>
+    <InlineData("1HOUR", "2000-01-01T01:00", 6, 60, False)>
+    <InlineData("1DAY", "2000-01-02T00:00", 5, 1440, True)>
+    <InlineData("15MIN", "2000-03-01T06:15", 72, 15, False)>
+    <InlineData("30MIN", "2000-03-01T23:30", 2, 30, True)>
+    Public Sub RegularRecords_StartOnTheirFirstValue(epart As String, first As String, count As Integer, stepMinutes As Integer, dbl As Boolean)
+        Dim start As Date = Date.Parse(first, Globalization.CultureInfo.InvariantCulture)
+        Dim values = Enumerable.Range(1, count).Select(Function(i) CSng(i * 2)).ToArray
+        Dim path As String = "/BASIN/CASE/FLOW//" & epart & "/OBS/"
+        Using w As New DSSIO.DSSWriter(file)
+            If dbl Then
+                w.WriteTimeSeriesRegularComplete(path, start, values.Select(Function(v) CDbl(v)).ToArray, "CFS", "INST-VAL", 0, 0, "", "", TimeSpan.Zero,
+                                                 DSSIO.CoordinateSystems.None, DSSIO.HorizontalDatums.None, DSSIO.DatumUnits.None, 0)
+            Else
+                w.WriteTimeSeriesRegular(path, start, count, values, "CFS", "INST-VAL")
+            End If
+        End Using
+        Dim reader As New DSSReader(file)
+        Dim tsr As TSR = Assert.IsType(Of TSR)(reader.GetDSSRecord(reader.PathNames.Single(Function(p) p.Contains("/CASE/"))))
+        Assert.Equal(start, tsr.getstart)
+        Assert.Equal(start.AddMinutes(stepMinutes), tsr.getDates(1))
+        Assert.Equal(values, tsr.getvalues)
     End Sub
 
     <Fact>
@@ -60,6 +89,19 @@ Public Class DssRecordTests
         Dim tsi As TSI = Assert.IsType(Of TSI)(reader.GetDSSRecord(PathOf(reader, "STAGE")))
         Assert.Equal(New Single() {4, 5}, tsi.GetValues.Take(2))
         Assert.Equal(New Date(2000, 1, 3, 6, 0, 0), tsi.GetDates(0))
+    End Sub
+
+    <Fact>
+    Public Sub DoubleIrregularSeries_ComesBackAsTSI()
+        Dim times = New Date() {New Date(2000, 5, 1, 6, 0, 0), New Date(2000, 5, 2)}
+        Using w As New DSSIO.DSSWriter(file)
+            w.WriteTimeSeriesIrregularComplete("/OTHER/GAGE3/ELEV/01JAN2000/IR-YEAR/D/", times, New Double() {7.5, 8.25}, "FT", "INST-VAL", 0, 0, "", "",
+                                               TimeSpan.Zero, DSSIO.CoordinateSystems.None, DSSIO.HorizontalDatums.None, DSSIO.DatumUnits.None, 0)
+        End Using
+        Dim reader As New DSSReader(file)
+        Dim tsi As TSI = Assert.IsType(Of TSI)(reader.GetDSSRecord(PathOf(reader, "ELEV")))
+        Assert.Equal(New Single() {7.5, 8.25}, tsi.GetValues.Take(2))
+        Assert.Equal(times, tsi.GetDates.Take(2))
     End Sub
 
     <Fact>

@@ -117,10 +117,6 @@ Public Class DSSReader
     ''' <returns>datatype: "PD" paired data, "TSR" regular interval time series,"ITS" irregular interval time series</returns>
     ''' <remarks></remarks>
     Public Function GetDSSRecord(path As String) As DSSObject
-        ' Values equal to this marker are treated as missing when non-null values are counted
-        ' below.
-        Const dsserror As Single = -901
-
         Dim numberOfDataPoints As Integer = 0
         Dim datatype As String = ""
         Dim units As String = ""
@@ -182,30 +178,8 @@ Public Class DSSReader
                     edate = paths(3).Trim
                 End If
                 paths(3) = edate
-                ' Implicit String to Date conversion follows the current culture and throws if the
-                ' D part cannot be parsed.
-                Dim date1 As Date = edate
                 Dim path1 As String = DSSIO.DSSReader.CombinePathParts(paths)
 
-                ' This first read only serves to count non-missing values. A failed read is
-                ' swallowed and leaves the buffer zero-filled, and zeros count as non-missing.
-                Try
-                    _dss.ReadTimeSeries(path1, numberOfDataPoints, values, datatype, timelibrary)
-                Catch ex As Exception
-
-                End Try
-                ' The counter is Int16, so more than 32767 non-missing values overflows and
-                ' throws.
-                Dim NonNullValues As Int16 = 0
-
-                'count the number of not null values
-                For Each i In values
-                    If i <> dsserror Then
-                        NonNullValues += 1
-                    End If
-                Next
-                ' Minutes in one day.
-                Dim delta As Int32 = 1440
                 Dim eint As Int32 = 0
                 ' Maps the E part (index 4) to minutes per step. 1MON, 1YEAR and any unlisted
                 ' interval leave the step at 0; an unlisted one also shows a message box first.
@@ -250,31 +224,25 @@ Public Class DSSReader
                     Case Else
                         MsgBox(paths(4))
                 End Select
-                'first value occurs at end of the first time step
-                If NonNullValues <> 1 Then
-                    delta = delta - eint * (NonNullValues - 1)
-                End If
-                ' Both lines round delta / 60 the same way, away from zero. They must stay in step
-                ' so that hours and minutes come from the same split.
-                Dim hours As Int32 = Math.Round(delta / 60, 0, MidpointRounding.AwayFromZero) - 1
-                Dim minutes As Int32 = delta - 60 * Math.Round(delta / 60, 0, MidpointRounding.AwayFromZero)
-                ' A negative hour, from a small or negative delta, is clamped to midnight.
-                If hours < 0 Then hours = 0
-                If minutes = 0 Then
-                    minutes = 59
-                Else
-                    minutes = minutes - 1
-                End If
-                Dim bdate As Date = New DateTime(date1.Year, date1.Month, date1.Day, hours, minutes, 0)
+                'first value occurs at end of the first time step: the record gives its time and
+                'the last value's time
+                Dim firstjulian, firstminutes, lastjulian, lastminutes As Int32
+                Dim hasquality, isdouble, exists As Boolean
+                _dss.GetTimeSeriesInfo(path1, firstjulian, firstminutes, lastjulian, lastminutes, units, datatype,
+                                       hasquality, isdouble, exists)
+                Dim firstvalue As Date = DSSIO.Time.JulianDaysToDateTime(firstjulian).AddMinutes(firstminutes)
+                Dim lastvalue As Date = DSSIO.Time.JulianDaysToDateTime(lastjulian).AddMinutes(lastminutes)
+                ' With a step in minutes the values from the first to the last are read; 1MON and
+                ' 1YEAR read as many values as the record holds.
+                If eint > 0 Then numberOfDataPoints = (lastvalue - firstvalue).TotalMinutes / eint + 1
+                Dim bdate As Date = firstvalue.AddMinutes(-1)
 
-                ' Second read, using the derived start date. It overwrites the buffer filled by
-                ' the first read.
                 _dss.ReadTimeSeries(path1, bdate, numberOfDataPoints, values, datatype, timelibrary)
 
                 ' bdate is one minute before the first value, so that the read starts on the next
-                ' interval boundary; the TSR starts on that boundary and uses eint as its step in
-                ' minutes.
-                Return New TSR(values, bdate.AddMinutes(1), eint)
+                ' interval boundary; the TSR starts on the first value and uses eint as its step
+                ' in minutes.
+                Return New TSR(values, firstvalue, eint)
 #End Region
 
 #Region "read regular interval time series double"
@@ -292,23 +260,8 @@ Public Class DSSReader
                     edate = paths(3).Trim
                 End If
                 paths(3) = edate
-                Dim date1 As Date = edate
                 Dim path1 As String = DSSIO.DSSReader.CombinePathParts(paths)
 
-                Try
-                    _dss.ReadTimeSeries(path1, numberOfDataPoints, values, datatype, timelibrary)
-                Catch ex As Exception
-
-                End Try
-                Dim NonNullValues As Int16 = 0
-
-                'count the number of not null values
-                For Each i In values
-                    If i <> dsserror Then
-                        NonNullValues += 1
-                    End If
-                Next
-                Dim delta As Int32 = 1440
                 Dim eint As Int32 = 0
                 Select Case paths(4)
                     Case "1MIN"
@@ -352,27 +305,23 @@ Public Class DSSReader
                         MsgBox(paths(4))
                 End Select
                 'first value occurs at end of the first time step
-                If NonNullValues <> 1 Then
-                    delta = delta - eint * (NonNullValues - 1)
-                End If
-                Dim hours As Int32 = Math.Round(delta / 60, 0, MidpointRounding.AwayFromZero) - 1
-                Dim minutes As Int32 = delta - 60 * Math.Round(delta / 60, 0, MidpointRounding.AwayFromZero)
-                If hours < 0 Then hours = 0
-                If minutes = 0 Then
-                    minutes = 59
-                Else
-                    minutes = minutes - 1
-                End If
-                Dim bdate As Date = New DateTime(date1.Year, date1.Month, date1.Day, hours, minutes, 0)
+                Dim firstjulian, firstminutes, lastjulian, lastminutes As Int32
+                Dim hasquality, isdouble, exists As Boolean
+                _dss.GetTimeSeriesInfo(path1, firstjulian, firstminutes, lastjulian, lastminutes, units, datatype,
+                                       hasquality, isdouble, exists)
+                Dim firstvalue As Date = DSSIO.Time.JulianDaysToDateTime(firstjulian).AddMinutes(firstminutes)
+                Dim lastvalue As Date = DSSIO.Time.JulianDaysToDateTime(lastjulian).AddMinutes(lastminutes)
+                If eint > 0 Then numberOfDataPoints = (lastvalue - firstvalue).TotalMinutes / eint + 1
+                Dim bdate As Date = firstvalue.AddMinutes(-1)
 
                 _dss.ReadTimeSeries(path1, bdate, numberOfDataPoints, values, datatype, timelibrary)
 
-                Return New TSR(values, bdate.AddMinutes(1), eint)
+                Return New TSR(values, firstvalue, eint)
 #End Region
 
 #Region "read irregular interval time series"
 
-            Case "ITS"
+            Case "ITS", "ITD"
                 ' These buffers hold one slot beyond the point count. Any slot the read leaves
                 ' unfilled keeps the default Date and zero.
                 Dim itsvalues(numberOfDataPoints) As Single
@@ -403,11 +352,7 @@ Public Class DSSReader
                 Return New TSI(timelist, valuelist)
 #End Region
 
-            ' ITD and any unrecognized type return Nothing, so callers must test for it.
-            Case "ITD"
-
-                Return Nothing
-
+            ' Any unrecognized type returns Nothing, so callers must test for it.
             Case Else
 
                 Return Nothing

@@ -96,7 +96,12 @@ Namespace DSS
 
                 delta = delta * _timestep
 
-                val = interpolate(index, delta)
+                ' At the last time there is no later value to interpolate towards.
+                If index = _recordlength Then
+                    val = getvalues(index)
+                Else
+                    val = interpolate(index, delta)
+                End If
 
             End If
 
