@@ -87,21 +87,13 @@ Public Class WarningIssuanceScenario
 
         End If
 
-        ' Minutes are added straight to the hhmm value: 1430 + 45 = 1475, which splits into hour
-        ' 14 and minute 75, then rolls over to 15:15. An hour of 24 or more makes the Date
-        ' constructor throw.
-        Dim newtime As Integer = _timenotified + newoffset
-        tnhour = CInt(Math.Floor(newtime / 100))
-        tnminute = newtime - (tnhour * 100)
-        If tnminute >= 60 Then
-            tnminute = tnminute - 60
-            tnhour += 1
-        End If
+        ' The hhmm value splits into hour and minute: 1430 is 14:30. The offset is then added in
+        ' minutes, so 14:50 + 55 is 15:45 and 23:50 + 20 is 00:10 of the next day.
+        tnhour = _timenotified \ 100
+        tnminute = _timenotified Mod 100
         ' Year, month and day come from DateNotified; its time of day is not used.
         GetWarningIssuanceTime = New Date(_DateNotified.Year,
                                           _DateNotified.Month,
-                                          _DateNotified.Day,
-                                          tnhour,
-                                          tnminute, 0)
+                                          _DateNotified.Day).AddHours(tnhour).AddMinutes(tnminute + newoffset)
     End Function
 End Class

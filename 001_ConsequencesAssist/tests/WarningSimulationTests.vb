@@ -40,8 +40,8 @@ Public Class WarningSimulationTests
 
     Private Function System(name As String, hhmm As Integer, region As String, broadcast As Double, indirect As Double,
                             Optional useDuration As Boolean = False, Optional duration As Integer = 0,
-                            Optional uncertainty As Boolean = False) As WarningDiffusionSystem
-        Dim scenario As New WarningIssuanceScenario(name, day, hhmm, 10, uncertainty)
+                            Optional uncertainty As Boolean = False, Optional offset As Integer = 10) As WarningDiffusionSystem
+        Dim scenario As New WarningIssuanceScenario(name, day, hhmm, offset, uncertainty)
         Return New WarningDiffusionSystem(name, scenario, 0, region, broadcast, indirect, useDuration, duration)
     End Function
 
@@ -91,6 +91,27 @@ Public Class WarningSimulationTests
             System("later", 1405, Region("second", 1.5, 0, 2.5, 10), 1, 0)}
         Call New EMAActions("town", systems, town).WarnCommunity(Path.Combine(dir, "out.shp"))
         Assert.Equal({-1, 5, -1}, town.GetHouseholdList.Select(Function(h) h.GetTimeStepWarned))
+    End Sub
+
+    <Theory>
+    <InlineData(1450, 55, "2000-06-01T15:45")>
+    <InlineData(1430, 90, "2000-06-01T16:00")>
+    <InlineData(2350, 20, "2000-06-02T00:10")>
+    Public Sub IssuanceTime_AddsTheOffsetInMinutesToTheClockTime(hhmm As Integer, offset As Integer, expected As String)
+        Dim scenario As New WarningIssuanceScenario("s", day, hhmm, offset, False)
+        Assert.Equal(Date.Parse(expected, Globalization.CultureInfo.InvariantCulture), scenario.GetWarningIssuanceTime)
+    End Sub
+
+    <Fact>
+    Public Sub SystemIssuedPastTheHour_StartsAtItsStepInTheCurve()
+        ' 14:30 + 20 is 14:50, the first start; 14:50 + 55 is 15:45, 55 steps later
+        Dim systems As New List(Of WarningDiffusionSystem) From {
+            System("first", 1430, Region("west", 0, 0, 1.5, 10), 1, 0, offset:=20),
+            System("later", 1450, Region("east", 1.5, 0, 2.5, 10), 1, 0, offset:=55)}
+        Dim curve As Statistics.MonotonicCurveIncreasing = New EMAActions("town", systems, MakeTown(2)).WarnCommunity()
+        Assert.Equal(55.0F, curve.X.Last)
+        Assert.Equal(0.5F, curve.Y(54))
+        Assert.Equal(1.0F, curve.Y(55))
     End Sub
 
     <Fact>
