@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Runtime.Serialization.Json
 Imports System.Text
+Imports System.Xml.Linq
 Imports Consequences_Assist.API
 Imports Xunit
 
@@ -78,7 +79,10 @@ End Class
 
 <Collection("web")>
 Public Class BeaTests
+    Private ReadOnly web As WebServer
+
     Public Sub New(web As WebServer)
+        Me.web = web
         web.Write("bea/KeyCode.csv", "KeyCode,Description", "string,string",
                   "PCPI_CI,Per capita personal income (county)", "TPI_CI,Total personal income (county)",
                   "PCPI_SI,Per capita personal income (state)", "TPI_SI,Total personal income (state)")
@@ -117,5 +121,55 @@ Public Class BeaTests
         Assert.Equal(2, nipa.GetData(0).Length)
         Assert.Equal({16155255, 11083072}, CType(nipa.GetData(5), Integer()))
         Assert.Equal({"Gross domestic product", "Personal consumption expenditures"}, CType(nipa.GetData(4), String()))
+    End Sub
+
+    ''' <summary>
+    ''' A make table workbook for 15 sectors with a sheet per year: row 5 holds descriptions, row 6
+    ''' codes, rows 7 to 22 numbers (row * 100 + column, plus the year's offset).
+    ''' </summary>
+    Private Shared Function MakeWorkbook(ParamArray years() As Integer) As Byte()
+        Dim main As XNamespace = "http://schemas.openxmlformats.org/spreadsheetml/2006/main"
+        Dim rel As XNamespace = "http://schemas.openxmlformats.org/officeDocument/2006/relationships"
+        Dim pkg As XNamespace = "http://schemas.openxmlformats.org/package/2006/relationships"
+        Dim parts As New Dictionary(Of String, XElement) From {
+            {"_rels/.rels", New XElement(pkg + "Relationships", New XElement(pkg + "Relationship", New XAttribute("Id", "rId1"), New XAttribute("Target", "xl/workbook.xml"),
+                New XAttribute("Type", "http://schemas.openxmlformats.org/officeDocument/2006/relationships/officeDocument")))},
+            {"xl/workbook.xml", New XElement(main + "workbook", New XElement(main + "sheets", years.Select(Function(y, i) New XElement(main + "sheet",
+                New XAttribute("name", y.ToString), New XAttribute("sheetId", i + 1), New XAttribute(rel + "id", "rId" & (i + 1))))))},
+            {"xl/_rels/workbook.xml.rels", New XElement(pkg + "Relationships", years.Select(Function(y, i) New XElement(pkg + "Relationship", New XAttribute("Id", "rId" & (i + 1)),
+                New XAttribute("Target", "worksheets/sheet" & (i + 1) & ".xml"), New XAttribute("Type", "http://schemas.openxmlformats.org/officeDocument/2006/relationships/worksheet"))))}}
+        For i = 0 To years.Length - 1
+            Dim offset As Integer = (years(i) - years(0)) * 10000
+            Dim rows = Enumerable.Range(5, 18).Select(Function(r) New XElement(main + "row", New XAttribute("r", r), Enumerable.Range(1, 20).Select(
+                Function(c) If(r < 7, New XElement(main + "c", New XAttribute("r", ChrW(64 + c) & r), New XAttribute("t", "inlineStr"),
+                                                   New XElement(main + "is", New XElement(main + "t", If(r = 5, "Description ", "Code ") & c))),
+                                      New XElement(main + "c", New XAttribute("r", ChrW(64 + c) & r), New XElement(main + "v", offset + r * 100 + c))))))
+            parts.Add("xl/worksheets/sheet" & (i + 1) & ".xml", New XElement(main + "worksheet", New XElement(main + "sheetData", rows)))
+        Next
+        Using stream As New MemoryStream
+            Using zip As New Compression.ZipArchive(stream, Compression.ZipArchiveMode.Create)
+                For Each part In parts
+                    Using w As New StreamWriter(zip.CreateEntry(part.Key).Open)
+                        part.Value.Save(w)
+                    End Using
+                Next
+            End Using
+            Return stream.ToArray
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub GetMakeTable_ReadsTheYearsSheetOfTheWorkbook()
+        Dim xls As String = Path.Combine(web.Data, "bea", "xls")
+        Directory.CreateDirectory(xls)
+        File.WriteAllBytes(Path.Combine(xls, "IOMake_Before_Redefinitions_1997-2012_Sector.xlsx"), MakeWorkbook(2010, 2011))
+        Dim table = New BEA.Reader().GetMakeTable("Make", 15, 2011)
+        Assert.Equal("Make Table, 15 sectors for 2011", table.GetTitle)
+        Assert.Equal(Enumerable.Range(1, 20).Select(Function(c) "Code " & c), table.GetHeaders)
+        Assert.Equal(20, table.GetData.Count)
+        Assert.Equal({"10701", "10702"}, {table.GetData(0)(0), table.GetData(1)(0)})
+        Assert.Equal("12220", table.GetData(19)(15))
+        Dim ex = Assert.Throws(Of Exception)(Function() New BEA.Reader().GetMakeTable("Make", 15, 2012))
+        Assert.Equal("2012 is probably not supported", ex.Message)
     End Sub
 End Class

@@ -2,7 +2,6 @@
 // here: this opens a workbook from a file path or an http address and reads its cells through
 // ExcelDataReader. Only the members Consequences Assist calls are present.
 using System;
-using System.Collections.Generic;
 using System.Data;
 using System.IO;
 using System.Net;
@@ -14,13 +13,11 @@ namespace Microsoft.Office.Interop.Excel
     {
         public Workbooks Workbooks { get; } = new Workbooks();
 
-        public void Quit() { Workbooks.CloseAll(); }
+        public void Quit() { }
     }
 
     public class Workbooks
     {
-        private readonly List<Workbook> _open = new List<Workbook>();
-
         /// <summary>Opens a workbook from a file path or an http(s) address.</summary>
         public Workbook Open(string Filename)
         {
@@ -33,9 +30,7 @@ namespace Microsoft.Office.Interop.Excel
             using (var stream = new MemoryStream(bytes))
             using (IExcelDataReader reader = ExcelReaderFactory.CreateReader(stream))
                 sheets = ReadSheets(reader);
-            var book = new Workbook(sheets);
-            _open.Add(book);
-            return book;
+            return new Workbook(sheets);
         }
 
         private static DataSet ReadSheets(IExcelDataReader reader)
@@ -55,12 +50,6 @@ namespace Microsoft.Office.Interop.Excel
             } while (reader.NextResult());
             return sheets;
         }
-
-        internal void CloseAll()
-        {
-            foreach (Workbook b in _open) b.Close();
-            _open.Clear();
-        }
     }
 
     public class Workbook
@@ -72,7 +61,7 @@ namespace Microsoft.Office.Interop.Excel
         public void Close() { }
     }
 
-    /// <summary>The sheets of a workbook, by name or by 1-based position.</summary>
+    /// <summary>The sheets of a workbook, by name.</summary>
     public class Sheets
     {
         private readonly DataSet _sheets;
@@ -82,7 +71,7 @@ namespace Microsoft.Office.Interop.Excel
         {
             get
             {
-                DataTable table = index is string name ? _sheets.Tables[name] : _sheets.Tables[Convert.ToInt32(index) - 1];
+                DataTable table = _sheets.Tables[(string)index];
                 if (table == null) throw new ArgumentException("No sheet named " + index + ".");
                 return new Worksheet(table);
             }

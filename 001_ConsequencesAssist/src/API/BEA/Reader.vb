@@ -247,14 +247,14 @@ Namespace API.BEA
 
             Dim output As New Codes.MakeUseTable(data, description, headers, year, numberofsectors, tabletype)
 
-            'close and release
+            'close and release; only COM objects are released, since ReleaseComObject refuses others
             book.Close()
             excelapp.Quit()
-            Marshal.ReleaseComObject(excelapp)
+            If Marshal.IsComObject(excelapp) Then Marshal.ReleaseComObject(excelapp)
             excelapp = Nothing
-            Marshal.ReleaseComObject(book)
+            If Marshal.IsComObject(book) Then Marshal.ReleaseComObject(book)
             book = Nothing
-            Marshal.ReleaseComObject(sheet)
+            If Marshal.IsComObject(sheet) Then Marshal.ReleaseComObject(sheet)
             sheet = Nothing
             Return output
         End Function
