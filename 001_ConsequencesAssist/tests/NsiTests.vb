@@ -65,7 +65,7 @@ Public Class NsiTests
         Dim progress As Integer = -1
         Dim byFips = Download(Sub(n)
                                   AddHandler n.ProgressChanged, Sub(p) progress = Math.Max(progress, p)
-                                  n.GetStructures("01001", Path.GetTempPath, "unused")
+                                  n.GetStructures("01001", web.Data, "county")
                               End Sub)
         Assert.Equal({"S1", "S2", "S3"}, Names(byFips))
         Assert.Equal(32.55, byFips.features.Single(Function(f) f.properties.fd_name = "S3").properties.y)
@@ -73,6 +73,27 @@ Public Class NsiTests
         Assert.Equal({"S2", "S3"}, Names(Download(Sub(n) n.GetNSIStructures(New PointD(-86.49, 32.56), New PointD(-86.44, 32.51)))))
         Assert.Equal({"S1", "S2"}, Names(Download(Sub(n) n.GetNSIStructures(New Extent(-86.51, 32.49, -86.47, 32.53)))))
         Assert.Equal({"S1", "S2"}, Names(Download(Sub(n) n.GetNSIStructures(Ring))))
+    End Sub
+
+    <Fact>
+    Public Sub GetStructures_WritesTheCountysShapefile()
+        Dim nsi As New NSI_Interface()
+        Dim done As New ManualResetEventSlim
+        Dim worked As Boolean = False
+        AddHandler nsi.StructureShapefileCreationComplete, Sub(ok)
+                                                               worked = ok
+                                                               done.Set()
+                                                           End Sub
+        Dim dir As String = Path.Combine(web.Data, "county01001")
+        Directory.CreateDirectory(dir)
+        nsi.GetStructures("01001", dir, "structures.shp")
+        Assert.True(done.Wait(TimeSpan.FromSeconds(30)))
+        Assert.True(worked)
+        Dim rows = NetTopologySuite.IO.Esri.Shapefile.ReadAllFeatures(Path.Combine(dir, "structures.shp"))
+        Assert.Equal({"S1", "S2", "S3"}, rows.Select(Function(r) CStr(r.Attributes("FD_NAME"))).OrderBy(Function(n) n))
+        Dim s3 = rows.Single(Function(r) CStr(r.Attributes("FD_NAME")) = "S3").Geometry.Coordinate
+        Assert.Equal(-86.45, s3.X, 6)
+        Assert.Equal(32.55, s3.Y, 6)
     End Sub
 
     <Fact>

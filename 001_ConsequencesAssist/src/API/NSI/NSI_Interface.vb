@@ -107,7 +107,9 @@ Namespace API.NSI
         Sub GetStructures(ByVal FIPS As String, ByVal OutputDirectory As String, ByVal shapename As String)
             If FIPS.Length < 5 Then Throw New NSI_Exception("The FIPS provided is less than 5 characters long, the NSI API cannot process you request")
             ' Returns immediately because the download is asynchronous. The result arrives through
-            ' NSIStructuresDownloadComplete, with ProgressChanged raised along the way.
+            ' NSIStructuresDownloadComplete, with ProgressChanged raised along the way, and is then
+            ' written to this shapefile, announced by StructureShapefileCreationComplete.
+            _OutputPath = Path.Combine(OutputDirectory, shapename)
             NSI_Structures_Link(RootURL & "structures?fips=" & FIPS)
         End Sub
         ''' <summary>
@@ -210,6 +212,7 @@ Namespace API.NSI
             RaiseEvent ProgressChanged(e.ProgressPercentage)
         End Sub
         Private Sub DataDownloadCompleted(ByVal Sender As Object, ByVal e As System.Net.DownloadDataCompletedEventArgs)
+            Dim data As NSI_Structures = Nothing
             ' Subscribers learn of the failure before the modal message box blocks.
             If Not IsNothing(e.Error) Then
                 RaiseEvent NSIStructuresDownloadComplete(False, Nothing)
@@ -217,10 +220,22 @@ Namespace API.NSI
             Else
                 Dim MS As New MemoryStream(e.Result)
                 Dim ser As New DataContractJsonSerializer(GetType(NSI_Structures))
-                Dim data As NSI_Structures = CType(ser.ReadObject(MS), NSI_Structures)
+                data = CType(ser.ReadObject(MS), NSI_Structures)
                 MS.Dispose()
                 ' Success is judged only by whether the response contains a features list.
                 RaiseEvent NSIStructuresDownloadComplete(Not IsNothing(data.features), data)
+            End If
+            ' A download that GetStructures started is written to its output path once, in the
+            ' output projection; a failed download or write reports False.
+            If Not IsNothing(_OutputPath) Then
+                Dim written As Boolean = False
+                Try
+                    written = Not IsNothing(data) AndAlso Not IsNothing(data.features) AndAlso
+                              data.CreateStructureInventoryShapefile(_OutputPath, _OutputProjection)
+                Catch ex As Exception
+                End Try
+                _OutputPath = Nothing
+                RaiseEvent StructureShapefileCreationComplete(written)
             End If
         End Sub
         ''' <summary>
