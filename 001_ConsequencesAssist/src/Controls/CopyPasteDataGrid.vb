@@ -9,8 +9,8 @@ Imports System.Windows.Media
 Namespace Controls
     ''' <summary>
     ''' A DataGrid that pastes rows from the clipboard (tab-separated cells, one row per line) into
-    ''' its items from the current cell on, adding rows as needed, and that tells when data was
-    ''' pasted and when rows were added or deleted.
+    ''' its items from the current cell on, adding rows as needed, that deletes the rows of the
+    ''' selected cells, and that tells when data was pasted and when rows were added or deleted.
     ''' </summary>
     Public Class CopyPasteDataGrid
         Inherits DataGrid
@@ -29,11 +29,28 @@ Namespace Controls
         End Sub
 
         ''' <summary>
-        ''' Raised once the user's delete has finished, outside the collection's change
-        ''' notification, so a handler may add rows back.
+        ''' The Delete key deletes the rows of the selected cells; the tables select cells, not
+        ''' rows, so DataGrid's own delete, which needs whole selected rows, never runs.
+        ''' </summary>
+        Protected Overrides Sub OnCanExecuteDelete(e As CanExecuteRoutedEventArgs)
+            e.CanExecute = CanUserDeleteRows AndAlso SelectedCells.Any(Function(c) c.Item IsNot CollectionView.NewItemPlaceholder)
+            e.Handled = True
+        End Sub
+
+        ''' <summary>
+        ''' RowsDeleted is raised once the delete has finished, outside the collection's change
+        ''' notification, so a handler may add rows back. The new-item row is never deleted.
         ''' </summary>
         Protected Overrides Sub OnExecutedDelete(e As ExecutedRoutedEventArgs)
-            MyBase.OnExecutedDelete(e)
+            CancelEdit(DataGridEditingUnit.Row)
+            Dim rows As List(Of Object) = SelectedCells.Select(Function(c) c.Item).Where(
+                Function(item) item IsNot CollectionView.NewItemPlaceholder AndAlso Items.Contains(item)).Distinct.ToList
+            UnselectAllCells()
+            Dim view As ComponentModel.IEditableCollectionView = CType(Items, ComponentModel.IEditableCollectionView)
+            For Each item As Object In rows
+                view.Remove(item)
+            Next
+            e.Handled = True
             RaiseEvent RowsDeleted()
         End Sub
 
@@ -44,25 +61,47 @@ Namespace Controls
             If lines.Count > 0 AndAlso lines.Last = "" Then lines.RemoveAt(lines.Count - 1)
 
             CommitEdit(DataGridEditingUnit.Row, True)
+            ' Cells go to the visible columns in display order, from the current cell's column on.
+            Dim visible As List(Of DataGridColumn) = Columns.Where(Function(c) c.Visibility = Visibility.Visible).OrderBy(Function(c) c.DisplayIndex).ToList
+            Dim firstColumn As Integer = If(CurrentCell.Column Is Nothing, 0, Math.Max(0, visible.IndexOf(CurrentCell.Column)))
             Dim firstRow As Integer = If(CurrentCell.Item Is Nothing, 0, Items.IndexOf(CurrentCell.Item))
-            Dim firstColumn As Integer = If(CurrentCell.Column Is Nothing, 0, CurrentCell.Column.DisplayIndex)
             If firstRow < 0 Then firstRow = DataItemCount()
-            Dim source As IList = TryCast(ItemsSource, IList)
+            Dim view As ComponentModel.IEditableCollectionViewAddNewItem = CType(Items, ComponentModel.IEditableCollectionViewAddNewItem)
+            Dim pasted As Boolean = False
 
             For i = 0 To lines.Count - 1
                 Dim rowIndex As Integer = firstRow + i
-                ' Rows past the last data row are added, made like the last row there is.
-                If rowIndex >= DataItemCount() Then
-                    If source Is Nothing OrElse DataItemCount() = 0 Then Exit For
-                    source.Add(Activator.CreateInstance(Items(DataItemCount() - 1).GetType))
+                Dim item As Object
+                If rowIndex < DataItemCount() Then
+                    item = Items(rowIndex)
+                Else
+                    ' Rows past the last data row are added through the grid's items: the item the
+                    ' host supplies in AddingNewItem, as for the grid's own new-item row, or else
+                    ' one the items make of their type (which an empty list of Object can't).
+                    Dim adding As New AddingNewItemEventArgs
+                    OnAddingNewItem(adding)
+                    If adding.NewItem IsNot Nothing AndAlso view.CanAddNewItem Then
+                        item = view.AddNewItem(adding.NewItem)
+                    ElseIf view.CanAddNew Then
+                        item = view.AddNew()
+                    Else
+                        Exit For
+                    End If
                 End If
-                Dim item As Object = Items(rowIndex)
                 Dim cells() As String = lines(i).Split(CChar(vbTab))
-                For j = 0 To cells.Count - 1
-                    If firstColumn + j >= Columns.Count Then Exit For
-                    ColumnFromDisplayIndex(firstColumn + j).OnPastingCellClipboardContent(item, cells(j))
+                For j = 0 To Math.Min(cells.Count, visible.Count - firstColumn) - 1
+                    visible(firstColumn + j).OnPastingCellClipboardContent(item, cells(j))
                 Next
+                ' A pasted cell leaves its row in an edit (or add) transaction; it is committed
+                ' before the next row is added and before the refresh, which both refuse one.
+                If view.IsAddingNew Then
+                    view.CommitNew()
+                ElseIf view.IsEditingItem Then
+                    view.CommitEdit()
+                End If
+                pasted = True
             Next
+            If Not pasted Then Exit Sub
             Items.Refresh()
             RaiseEvent DataPasted()
         End Sub

@@ -209,6 +209,11 @@ Namespace Controls
             PlotGrid()
         End Sub
 
+        Private Sub DayWarningCurveDataGrid_AddingNewItem(sender As Object, e As AddingNewItemEventArgs) Handles CurveDataGrid.AddingNewItem
+            ' The rows are held as Object, so the grid is told what a new row is.
+            e.NewItem = New CurveRow
+        End Sub
+
         Private Sub DayWarningCurveDataGrid_RowsDeleted() Handles CurveDataGrid.RowsDeleted
             ' Keeps at least one row in the table, so the user always has a row to edit.
             If Me.CurveDataGrid.Items.Count = 0 Then Me.CurveData.Add(New CurveRow)

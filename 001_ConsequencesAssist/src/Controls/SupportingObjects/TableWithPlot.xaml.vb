@@ -113,6 +113,11 @@ Namespace Controls.SupportingObjects
             _CellChanged = False
         End Sub
 
+        Private Sub CurveDataGrid_AddingNewItem(sender As Object, e As AddingNewItemEventArgs) Handles CurveDataGrid.AddingNewItem
+            ' The rows are held as Object, so the grid is told what a new row is.
+            e.NewItem = New CurveRow
+        End Sub
+
         Private Sub CurveDataGrid_Changed() Handles CurveDataGrid.DataPasted, CurveDataGrid.RowsAdded, CurveDataGrid.RowsDeleted
             PlotGrid()
         End Sub
@@ -122,31 +127,99 @@ Namespace Controls.SupportingObjects
         ''' One table row, seven strings in column order.
         ''' </summary>
         Public Class CurveRow
-            Public Property X As String = ""
-            Public Property Y As String = ""
-            Public Property TriangularMin As String = ""
-            Public Property TriangularMax As String = ""
-            Public Property StandardDeviation As String = ""
-            Public Property UniformMin As String = ""
-            Public Property UniformMax As String = ""
+            ''' <summary>
+            ''' New rows start with every cell empty.
+            ''' </summary>
+            Private _X As String = ""
+            Private _Y As String = ""
+            Private _TriangularMin As String = ""
+            Private _TriangularMax As String = ""
+            Private _StandardDeviation As String = ""
+            Private _UniformMin As String = ""
+            Private _UniformMax As String = ""
+
+            Public Property X As String
+                Get
+                    X = _X
+                End Get
+                Set(value As String)
+                    _X = value
+                End Set
+            End Property
+
+            Public Property Y As String
+                Get
+                    Y = _Y
+                End Get
+                Set(value As String)
+                    _Y = value
+                End Set
+            End Property
+
+            Public Property TriangularMin As String
+                Get
+                    TriangularMin = _TriangularMin
+                End Get
+                Set(value As String)
+                    _TriangularMin = value
+                End Set
+            End Property
+
+            Public Property TriangularMax As String
+                Get
+                    TriangularMax = _TriangularMax
+                End Get
+                Set(value As String)
+                    _TriangularMax = value
+                End Set
+            End Property
+
+            Public Property StandardDeviation As String
+                Get
+                    StandardDeviation = _StandardDeviation
+                End Get
+                Set(value As String)
+                    _StandardDeviation = value
+                End Set
+            End Property
+
+            Public Property UniformMin As String
+                Get
+                    UniformMin = _UniformMin
+                End Get
+                Set(value As String)
+                    _UniformMin = value
+                End Set
+            End Property
+
+            Public Property UniformMax As String
+                Get
+                    UniformMax = _UniformMax
+                End Get
+                Set(value As String)
+                    _UniformMax = value
+                End Set
+            End Property
 
             Public Sub New()
+
             End Sub
 
-            Public Sub New(ByVal x As String, ByVal y As String, ByVal triangularMin As String, ByVal triangularMax As String,
-                           ByVal standardDeviation As String, ByVal uniformMin As String, ByVal uniformMax As String)
-                Me.X = x
-                Me.Y = y
-                Me.TriangularMin = triangularMin
-                Me.TriangularMax = triangularMax
-                Me.StandardDeviation = standardDeviation
-                Me.UniformMin = uniformMin
-                Me.UniformMax = uniformMax
+            Public Sub New(ByVal XEntry As String, ByVal YEntry As String, ByVal TriangularMinEntry As String, ByVal TriangularMaxEntry As String,
+                           ByVal StandardDeviationEntry As String, ByVal UniformMinEntry As String, ByVal UniformMaxEntry As String)
+                _X = XEntry
+                _Y = YEntry
+                _TriangularMin = TriangularMinEntry
+                _TriangularMax = TriangularMaxEntry
+                _StandardDeviation = StandardDeviationEntry
+                _UniformMin = UniformMinEntry
+                _UniformMax = UniformMaxEntry
             End Sub
 
             Public Function GetValue(ByVal column As Integer) As String
-                Return {X, Y, TriangularMin, TriangularMax, StandardDeviation, UniformMin, UniformMax}(column)
+                Return {_X, _Y, _TriangularMin, _TriangularMax, _StandardDeviation, _UniformMin, _UniformMax}(column)
             End Function
+
         End Class
 #End Region
 

@@ -53,11 +53,11 @@ Namespace Editing.Monitors
         Private Sub LostFocus(sender As Object, e As RoutedEventArgs)
             If _previousText Is Nothing OrElse _previousText = _control.Text Then Exit Sub
             ' track changes so can undo/redo:
-            Dim newaction As New EditAction(_previousText,
-                                            _control.Text,
-                                            Primitives.EditType.[string],
-                                            Primitives.EditActionType.Text,
-                                            Primitives.EditActionType.Text,
+            Dim newaction As New EditAction(_previousText, _
+                                            _control.Text, _
+                                            Primitives.EditType.[string], _
+                                            Primitives.EditActionType.Text, _
+                                            Primitives.EditActionType.Text, _
                                             Me)
             AddHandler newaction.ExecuteEvent, AddressOf Me.ExecuteCurrentUndoAction
             _previousText = Nothing
