@@ -76,16 +76,7 @@ namespace LifeSimGIS
     {
         private readonly Geometry[] _polygons;
 
-        internal PolygonFeatures(Geometry[] polygons)
-        {
-            _polygons = polygons;
-            if (polygons.Length > 0)
-            {
-                Envelope e = new Envelope();
-                foreach (Geometry g in polygons) e.ExpandToInclude(g.EnvelopeInternal);
-                Extent = new Extent(e.MinX, e.MinY, e.MaxX, e.MaxY);
-            }
-        }
+        internal PolygonFeatures(Geometry[] polygons) { _polygons = polygons; }
 
         /// <summary>
         /// For each point, the index of the first polygon that holds it (its edge included), or -1.
@@ -126,18 +117,11 @@ namespace LifeSimGIS
             else ShapeType = ShapeTypeEnumerable.NullShape;
         }
 
+        /// <summary>The callers read polygon shapefiles only.</summary>
         public Features ToFeatures()
         {
-            Geometry[] geometries = EsriShapefile.ReadAllGeometries(_path);
-            switch (ShapeType)
-            {
-                case ShapeTypeEnumerable.Polygon:
-                    return new PolygonFeatures(geometries);
-                case ShapeTypeEnumerable.Point:
-                    return new PointFeatures(geometries.Select(g => new PointD(g.Coordinate.X, g.Coordinate.Y)).ToArray());
-                default:
-                    throw new NotSupportedException("Only point and polygon shapefiles are read.");
-            }
+            if (ShapeType != ShapeTypeEnumerable.Polygon) throw new NotSupportedException("Only polygon shapefiles are read.");
+            return new PolygonFeatures(EsriShapefile.ReadAllGeometries(_path));
         }
     }
 

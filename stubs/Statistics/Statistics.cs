@@ -78,7 +78,6 @@ namespace Statistics
         private readonly double _mean, _stdev;
         public Normal(double mean, double stdev)
         {
-            if (stdev < 0) throw new ArgumentException("The standard deviation cannot be negative.");
             _mean = mean;
             _stdev = stdev;
         }
@@ -91,7 +90,6 @@ namespace Statistics
         private readonly double _min, _max, _mostLikely;
         public Triangular(double min, double max, double mostLikely)
         {
-            if (!(min <= mostLikely && mostLikely <= max)) throw new ArgumentException("The most likely value must lie between the minimum and the maximum.");
             _min = min;
             _max = max;
             _mostLikely = mostLikely;
@@ -106,7 +104,6 @@ namespace Statistics
         private readonly double _min, _max;
         public Uniform(double min, double max)
         {
-            if (min > max) throw new ArgumentException("The minimum cannot exceed the maximum.");
             _min = min;
             _max = max;
         }
@@ -119,11 +116,7 @@ namespace Statistics
     public class Rayleigh : ContinuousDistribution
     {
         private readonly double _sigma;
-        public Rayleigh(double sigma)
-        {
-            if (sigma < 0) throw new ArgumentException("The scale cannot be negative.");
-            _sigma = sigma;
-        }
+        public Rayleigh(double sigma) { _sigma = sigma; }
         public override double GetCentralTendency() => _sigma * Math.Sqrt(Math.PI / 2);
         /// <summary>The inverse CDF: the value below which a share p of the distribution lies.</summary>
         public double getDistributedVariable(double p) => _sigma * Math.Sqrt(-2 * Math.Log(1 - p));
