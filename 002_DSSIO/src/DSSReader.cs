@@ -157,10 +157,9 @@ namespace DSSIO
             if (fortranFH == 0)
                 SetParameters("MLEVEL", "", 0);
 
-            // The library writes its status into ISTAT. The path list is read right after opening,
-            // so PathNames is filled as part of construction.
+            // The library writes its status into ISTAT. The path list is read once the open has
+            // succeeded, so PathNames is filled as part of construction.
             ZOPEN(ref IFLTAB[0], filename, ref ISTAT, filename.Length);
-            PathNames = this.GetPathnames();
             switch (ISTAT)
             {
                 case -10:
@@ -176,6 +175,7 @@ namespace DSSIO
                 default:
                     throw new Exception("Error opening DSS file.");
             }
+            PathNames = this.GetPathnames();
 
             // Catalog table layout: six string columns, one per path part A–F, each defaulting to
             // "--", plus an Int32 "Row" column holding the 1-based position in the catalog file.
@@ -454,9 +454,9 @@ namespace DSSIO
             List<string> foundPaths = new List<string>();
 
             // ZPLIST returns one matching path per call and advances IPos itself. The loop keeps
-            // calling until the status becomes 1, and every returned path (NPath > 0) is trimmed
-            // and added to the list.
-            while (IStat != 1)
+            // calling while the status is 0 (1 ends the list, any other status is an error), and
+            // every returned path (NPath > 0) is trimmed and added to the list.
+            while (IStat == 0)
             {
                 ZPLIST(ref IFLTAB[0], Instructions, ref IPos, CPATHs, ref NPath, ref IStat, Instructions.Length, CPATHs.Length);
                 string cpath = enc.GetString(CPATHs);
@@ -512,6 +512,7 @@ namespace DSSIO
                     foundPaths.Add(cpath);
                     pathLine1 = dsdStrm.ReadLine();
                 }
+                dsdStrm.Close();
                 return foundPaths.ToArray();
             }
             else
@@ -879,11 +880,12 @@ namespace DSSIO
             }
             catch (Exception ex)
             {
-                //Error in reading DSS file says GetDateByOffset: dssTime=0, trueTime=0, and throws error -15
-                //Therefore we do not record error and move on
+                // Missing values or records with some data found (statuses 1-3) still fill Ys;
+                // any other failed read gives false.
+                if (!ex.Message.StartsWith("Some missing data") && !ex.Message.StartsWith("Missing record"))
+                    return false;
             }
-            // Returns true whenever the record exists and the interval is recognised, even if the
-            // value read threw.
+            // Returns true when the record exists, the interval is recognised and values were read.
             return true;
         }
 
@@ -2077,6 +2079,7 @@ namespace DSSIO
                 dtRow[6] = rowIndex++;
                 CatalogTable.Rows.Add(dtRow);
             }
+            stRead.Close();
             // Accepting the changes marks the loaded rows as unchanged.
             CatalogTable.AcceptChanges();
 

@@ -232,9 +232,11 @@ namespace DSSIO
                 throw new Exception("Variable maxValues cannot exceed length of input array Values");
             if (maxValues < 1)
                 throw new Exception("Cannot write less than 1 entry.");
+            if (maxValues > timesDT.Length)
+                throw new Exception("Variable maxValues cannot exceed length of input array timesDT");
 
             // A new array is produced here, so unlike the overload above the caller's times are
-            // not changed. The arrays' lengths are not compared with each other.
+            // not changed.
             double[] julianDays = Time.DateTimeToJulianDays(timesDT);
             
             Int32 asType = 1; //1 = inst-val
@@ -543,6 +545,8 @@ namespace DSSIO
             // The count comes from Values alone, so Dates must have at least as many entries as
             // Values.
             Int32 nValues = Values.Length;
+            if (Dates.Length < nValues)
+                throw new Exception("Dates must have at least as many entries as Values.");
             Double[] doubleValues = new Double[1]; //dummy variable since we aren't storing doubles.
             
             //coordinate dummy variables.
@@ -618,6 +622,8 @@ namespace DSSIO
             }
          
             Int32 nValues = Values.Length;
+            if (Dates.Length < nValues)
+                throw new Exception("Dates must have at least as many entries as Values.");
             Single[] singleValues = new Single[1]; //dummy variable since we aren't storing floats.
             
             //coordinate dummy variables.

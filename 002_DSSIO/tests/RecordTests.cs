@@ -81,6 +81,11 @@ namespace DSSIO.Tests
                 Assert.Equal(values, ys);
                 Assert.Equal("CFS", units);
                 Assert.Equal("INST-VAL", type);
+                // a window running past the last value still reads, with missing values after it
+                Assert.True(r.ReadTimeSeries(Flow, ref xs, ref ys, ref units, ref type, t0.AddHours(3), t0.AddHours(6)));
+                Assert.Equal(new[] { 4.5f, 6f, -901f, -901f }, ys);
+                // a window in a month with no record reads nothing
+                Assert.False(r.ReadTimeSeries(Flow, ref xs, ref ys, ref units, ref type, new DateTime(2000, 3, 1, 1, 0, 0), new DateTime(2000, 3, 1, 3, 0, 0)));
 
                 int n = 3; float[] window = null;
                 r.ReadTimeSeries(Flow, t0.AddHours(1), ref n, ref window, ref type, ref units);
@@ -351,6 +356,10 @@ namespace DSSIO.Tests
                 Exception bad = Assert.Throws<Exception>(() => w.WriteTimeSeriesRegular("/A/B/C/01JAN2000/7MIN/F/", Start, 1, new float[] { 1 }, "CFS", "INST-VAL"));
                 Assert.Contains("E Part", bad.Message);
                 Assert.Throws<Exception>(() => w.WriteTimeSeriesIrregular("/A/B/C//IR-DAY/F/", 2, new[] { Start.AddHours(1), Start }, new float[] { 1, 2 }, "FT", "INST-VAL"));
+                // fewer times than values to write
+                Assert.Contains("timesDT", Assert.Throws<Exception>(() => w.WriteTimeSeriesIrregular("/A/B/C//IR-DAY/F/", 2, new[] { Start }, new float[] { 1, 2 }, "FT", "INST-VAL")).Message);
+                Assert.Contains("Dates", Assert.Throws<Exception>(() => w.WriteTimeSeriesIrregularComplete("/A/B/C//IR-DAY/F/", new[] { Start }, new float[] { 1, 2 }, "FT", "INST-VAL", 0, 0, "", "", TimeSpan.Zero, CoordinateSystems.None, HorizontalDatums.None, DatumUnits.None, 0)).Message);
+                Assert.Contains("Dates", Assert.Throws<Exception>(() => w.WriteTimeSeriesIrregularComplete("/A/B/C//IR-DAY/F/", new[] { Start }, new double[] { 1, 2 }, "FT", "INST-VAL", 0, 0, "", "", TimeSpan.Zero, CoordinateSystems.None, HorizontalDatums.None, DatumUnits.None, 0)).Message);
 
                 int size = 0; string type = "";
                 Exception missing = Assert.Throws<Exception>(() => w.PathDataType("/A/B/NOPE/01JAN2000/1HOUR/F/", ref size, ref type));
