@@ -68,4 +68,10 @@ Public Class TSITests
         Assert.Equal(50.0F, s.GetvalueAtAnyTime(t0.AddHours(8)))
         Assert.Equal(50.0F, s.GetvalueAtAnyTime(t0.AddHours(5)))
     End Sub
+
+    <Fact>
+    Public Sub ValueAtAnyTime_AcrossAMonthBoundary()
+        Dim s As New TSI(New List(Of Date) From {New Date(2000, 1, 31, 12, 0, 0), New Date(2000, 2, 1, 12, 0, 0)}, New List(Of Single) From {10, 20})
+        Assert.Equal(15.0F, s.GetvalueAtAnyTime(New Date(2000, 2, 1)))
+    End Sub
 End Class

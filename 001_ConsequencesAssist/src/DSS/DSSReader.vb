@@ -338,12 +338,12 @@ Public Class DSSReader
                 Dim date1 As Date = edate
                 Dim path1 As String = DSSIO.DSSReader.CombinePathParts(paths)
 
-                ' A failed read is swallowed, leaving every time at the default Date and every
-                ' value at zero.
+                ' Missing values or records with some data found still fill the buffers; any other
+                ' failed read is raised.
                 Try
                     _dss.ReadTimeSeriesIrregular(path1, itsvalues, itstimes, datatype, timelibrary)
                 Catch ex As Exception
-
+                    If Not ex.Message.StartsWith("Some missing data") AndAlso Not ex.Message.StartsWith("Missing record") Then Throw
                 End Try
                 ' The lists are copies of the arrays, so the TSI shares no storage with these
                 ' buffers.

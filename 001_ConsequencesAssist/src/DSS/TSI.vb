@@ -29,19 +29,17 @@ Namespace DSS
         Function GetvalueAtAnyTime(ByVal time As Date) As Single
             ' BinarySearch returns the index on an exact match and a negative bitwise complement
             ' otherwise, which is turned into the index of the time before (0 before the first).
-            ' The result must fit in Int16.
-            Dim i As Int16 = _times.BinarySearch(time)
+            Dim i As Int32 = _times.BinarySearch(time)
             If i < 0 Then i = Math.Max((Not i) - 1, 0)
-            ' Only the day of the month is compared here. The branches after it compare only the
-            ' hour.
-            If time.Day < _times(0).Day Or time.Day > _times(_times.Count - 1).Day Then
+            ' Only the calendar day is compared here. The branches after it compare the full times.
+            If time.Date < _times(0).Date Or time.Date > _times(_times.Count - 1).Date Then
                 MsgBox("day not in timerange", , "error")
                 Return 0
-            ElseIf i = 0 And time.Hour < _times(i).Hour Then
+            ElseIf i = 0 And time < _times(i) Then
                 Return _values(i)
-            ElseIf i = _times.Count - 1 And time.Hour > _times(i).Hour Then
+            ElseIf i = _times.Count - 1 And time > _times(i) Then
                 Return _values(i)
-            ElseIf i = _times.Count - 1 And time.Hour <= _times(i).Hour Then
+            ElseIf i = _times.Count - 1 And time <= _times(i) Then
                 Return _values(i)
             Else
 
@@ -53,13 +51,13 @@ Namespace DSS
                 Dim delteTimet2 As TimeSpan = _times(0) - t1
                 Dim dattime As TimeSpan = time - t2
 
-                ' Converting Double to Int32 rounds to the nearest integer, with ties going to
-                ' even, so both minutes and values lose their fractions.
+                ' Converting Double to Int32 rounds minutes to the nearest integer, with ties going
+                ' to even; values keep their fractions.
                 Dim datin As Int32 = dattime.TotalMinutes
                 Dim xin As Int32 = delteTimet1.TotalMinutes
                 Dim yin As Int32 = delteTimet2.TotalMinutes
-                Dim y2in As Int32 = pop2
-                Dim y1in As Int32 = pop1
+                Dim y2in As Double = pop2
+                Dim y1in As Double = pop1
                 Dim result As Single = interpolate(datin, xin, yin, y2in, y1in)
                 pop1 = y1in
                 pop2 = y2in
@@ -71,8 +69,8 @@ Namespace DSS
 
         End Function
 
-        Private Function interpolate(ByRef time As Int32, ByRef time1 As Int32, ByRef time2 As Int32, ByRef pop1 As Int32,
-                             ByRef pop2 As Int32) As Single
+        Private Function interpolate(ByRef time As Int32, ByRef time1 As Int32, ByRef time2 As Int32, ByRef pop1 As Double,
+                             ByRef pop2 As Double) As Single
             ' "/" is floating division even on integers. Example: time 30, time1 0, time2 -60,
             ' pop1 10 and pop2 20 give 10 + (10 / 60) * 30 = 15.
             Return (pop1 + (pop2 - pop1) / (time1 - time2) * time)

@@ -122,7 +122,7 @@ Namespace DSS
         ''' </summary>
         Public Function FindTimeOfThreshold(threshold As Double) As Date
 
-            If getvalues(0) > threshold Then
+            If getvalues(0) >= threshold Then
                 Return getDates(0)
             End If
             For i = 1 To getvalues.Length - 1
