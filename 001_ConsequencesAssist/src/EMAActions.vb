@@ -66,22 +66,28 @@ Public Class EMAActions
 
     Public WriteOnly Property AddWarningDiffusionSystem As WarningDiffusionSystem
         Set(value As WarningDiffusionSystem)
-            _warningSystems.Add(value)
             Dim shp As New ShapefileReader(value.BroadCastShapefile)
+            ' As in the constructor, a non-polygon region throws and the system is not added, so
+            ' the two lists stay aligned.
             If shp.ShapeType = ShapefileReader.ShapeTypeEnumerable.Polygon Then
+                _warningSystems.Add(value)
                 _broadcastregions.Add(CType(shp.ToFeatures, PolygonFeatures))
+            Else
+                Throw New Exception("The broadcast region type is not of type polygon")
             End If
         End Set
     End Property
     Public Function WarnCommunity() As Statistics.MonotonicCurveIncreasing
         ' Attached before the run so broadcasts starting at step 0 apply before households first
-        ' advance.
+        ' advance; an earlier run's handler is removed first, so it is attached once.
+        RemoveHandler _community.TimeHasPassed, AddressOf CheckBroadcastSystems
         AddHandler _community.TimeHasPassed, AddressOf CheckBroadcastSystems
         ConstructTimelines()
         _community.WarnThePublic()
         Return _community.CreateATimeSeries()
     End Function
     Public Function WarnCommunity(ByVal outputpath As String) As Boolean
+        RemoveHandler _community.TimeHasPassed, AddressOf CheckBroadcastSystems
         AddHandler _community.TimeHasPassed, AddressOf CheckBroadcastSystems
         ConstructTimelines()
         _community.WarnThePublic()
@@ -93,7 +99,9 @@ Public Class EMAActions
 
     Private Sub ConstructTimelines()
         ' Steps are minutes after the earliest start. Systems issued at 14:30 and 14:45 start at
-        ' steps 0 and 15.
+        ' steps 0 and 15. An earlier run's timelines are cleared first.
+        _TimesToAddBroadcast.Clear()
+        _timestoRemoveBroadcast.Clear()
         Dim firstwarningtime As Date = Date.MaxValue
         Dim startBroadcast As New List(Of Date)
         Dim deltatime As TimeSpan

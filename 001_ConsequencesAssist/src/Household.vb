@@ -22,6 +22,11 @@ Public Class Household
     Private _BroadcastFactors As List(Of Double)
     Private _IndirectFactors As List(Of Double)
     ''' <summary>
+    ''' The entry RemoveBroadcastFactor took out last, and where it stood.
+    ''' </summary>
+    Private _RemovedBroadcastFactor As Double
+    Private _RemovedBroadcastIndex As Integer
+    ''' <summary>
     ''' Chance per step of passing the warning on, taken from how this household was warned.
     ''' </summary>
     Private _IndirectFactor As Double = 0.0
@@ -95,12 +100,14 @@ Public Class Household
         End Set
     End Property
     ''' <summary>
-    ''' Removes the first equal value. Equal factors from different systems are interchangeable, so
-    ''' which entry goes does not matter. Throws if the value is absent.
+    ''' Removes the first equal value. RemoveIndirectFactor, set next with the same system's
+    ''' factor, then settles which pair goes. Throws if the value is absent.
     ''' </summary>
     Public WriteOnly Property RemoveBroadcastFactor As Double
         Set(BroadcastFactor As Double)
             If _BroadcastFactors.Contains(BroadcastFactor) Then
+                _RemovedBroadcastFactor = BroadcastFactor
+                _RemovedBroadcastIndex = _BroadcastFactors.IndexOf(BroadcastFactor)
                 _BroadcastFactors.Remove(BroadcastFactor)
             Else
                 Throw New Exception("This factor did  not exist at this household previously")
@@ -116,7 +123,13 @@ Public Class Household
     Public WriteOnly Property RemoveIndirectFactor As Double
         Set(IndirectFactor As Double)
             If _IndirectFactors.Contains(IndirectFactor) Then
-                _IndirectFactors.Remove(IndirectFactor)
+                ' The pair that goes is the first holding both removed factors, so entry i of the
+                ' two lists still comes from the same system.
+                _BroadcastFactors.Insert(_RemovedBroadcastIndex, _RemovedBroadcastFactor)
+                Dim pair As Integer = Enumerable.Range(0, _IndirectFactors.Count).First(
+                    Function(zz) _IndirectFactors(zz) = IndirectFactor AndAlso _BroadcastFactors(zz) = _RemovedBroadcastFactor)
+                _BroadcastFactors.RemoveAt(pair)
+                _IndirectFactors.RemoveAt(pair)
             Else
                 Throw New Exception("This factor did not exist at this household previously")
             End If

@@ -14,6 +14,10 @@ Public Class WarningIssuanceScenario
     'If time frame is false, it is assumed that the structures get notified based off of the offset
     'if it is true, the time frame has error attached to it and
     Private _useUncertianty As Boolean
+    ''' <summary>
+    ''' One generator for every draw, so draws made in quick succession are independent.
+    ''' </summary>
+    Private Shared _random As New Random
     Public Sub New(ByVal name As String, notifieddate As Date, timenotified As Integer, offset As Integer, useuncertianty As Boolean)
         _name = name
         _DateNotified = notifieddate
@@ -78,8 +82,7 @@ Public Class WarningIssuanceScenario
         If _useUncertianty Then
             'create rayleigh distribution based on the offset
             Dim dist As New Statistics.Rayleigh(_offset)
-            Dim rand As New Random
-            newoffset = CInt(dist.getDistributedVariable(rand.NextDouble))
+            newoffset = CInt(dist.getDistributedVariable(_random.NextDouble))
 
 
         Else

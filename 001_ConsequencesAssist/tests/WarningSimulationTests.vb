@@ -82,6 +82,28 @@ Public Class WarningSimulationTests
     End Sub
 
     <Fact>
+    Public Sub EndedSystem_LeavesTheOthersFactorsInPairs()
+        ' "ended" shares its broadcast factor with "silent" and ends as it starts; "siren" warns
+        ' households 1 to 3, which then pass the warning on with its indirect factor 1
+        Dim town As Community = MakeTown(4)
+        Dim west As String = Region("west", 0, 0, 3.5, 10)
+        Dim systems As New List(Of WarningDiffusionSystem) From {
+            System("silent", 1400, west, 0, 0), System("siren", 1400, west, 1, 1), System("ended", 1400, west, 0, 0.5, True, 0)}
+        Call New EMAActions("town", systems, town).WarnCommunity()
+        Assert.True(town.GetHouseholdList(3).WarnedByindirect)
+    End Sub
+
+    <Fact>
+    Public Sub WarnCommunity_RunsAgainOnANewCommunity()
+        Dim systems As New List(Of WarningDiffusionSystem) From {System("siren", 1400, Region("all", 0, 0, 10, 10), 1, 0)}
+        Dim ema As New EMAActions("town", systems, MakeTown(2))
+        Assert.Equal(1.0F, ema.WarnCommunity().Y.Last)
+        ema.Community = MakeTown(3)
+        Assert.True(ema.WarnCommunity(Path.Combine(dir, "again.shp")))
+        Assert.True(ema.Community.GetHouseholdList.All(Function(h) h.GetTimeStepWarned = 0))
+    End Sub
+
+    <Fact>
     Public Sub LaterSystemsStartAtTheirStep_AndADurationEndsTheBroadcast()
         Dim town As Community = MakeTown(3)
         ' the first system covers household 1 and ends as it starts; the second, five minutes
@@ -123,5 +145,9 @@ Public Class WarningSimulationTests
         Dim systems As New List(Of WarningDiffusionSystem) From {System("siren", 1400, pointsFile, 1, 0)}
         Dim ex = Assert.Throws(Of Exception)(Function() New EMAActions("town", systems, MakeTown(2)))
         Assert.Contains("not of type polygon", ex.Message)
+        ' added later, it is refused the same way and not kept
+        Dim ema As New EMAActions("town", New List(Of WarningDiffusionSystem), MakeTown(2))
+        Assert.Throws(Of Exception)(Sub() ema.AddWarningDiffusionSystem = systems(0))
+        Assert.Empty(ema.GetWarningDiffusionSystems)
     End Sub
 End Class
