@@ -28,6 +28,23 @@ Public Class WarningModelTests
     End Sub
 
     <Fact>
+    Public Sub WarningCurve_EndsWhenTheReachableFractionIsBelowOne()
+        Dim capped As String = Path.Combine("parameterfiles", "WarningSystems", "Capped90.txt")
+        File.WriteAllLines(capped, File.ReadAllLines(Path.Combine("parameterfiles", "WarningSystems", "EAS.txt")).
+                                       Select(Function(l) If(l = "1,1,0.5,0.3,0.5", "1,0.9,0.5,0.3,0.5", l)))
+        Try
+            Dim ws As New WarningSystem("Capped90")
+            Dim run = Task.Run(Function() ws.CreateWarningCurve(New Date(2000, 1, 1, 14, 0, 0)))
+            Assert.True(run.Wait(TimeSpan.FromSeconds(30)))
+            Dim y As List(Of Single) = run.Result.Curve.Y
+            Assert.InRange(y(y.Count - 2), 0.899F, 0.9F)
+            Assert.Equal(1.0F, y.Last)
+        Finally
+            File.Delete(capped)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TimeBudget_InterpolatesInsideASlot_AndWrapsToMidnight()
         Dim tb As New TimeBudget()
         ' halfway from 00:00 (0.85) to 02:00 (0.90)
@@ -38,13 +55,13 @@ Public Class WarningModelTests
     End Sub
 
     <Fact>
-    Public Sub TimeBudget_MarginalChange_FallingSharesPositive_RisingNegativeOrZero()
+    Public Sub TimeBudget_MarginalChange_FallingSharesPositive_RisingNegative()
         Dim tb As New TimeBudget()
         Dim atMidnight As Activities = tb.GetMarginalChangeInActivities(0)
         ' indoors falls from 0.06 toward 0.04 over two hours
         Assert.Equal(0.02 / 120 / 0.06, atMidnight.indoors, 9)
-        ' home asleep rises; its setter keeps no negative share
-        Assert.Equal(0.0, atMidnight.homeAsleep)
+        ' home asleep rises from 0.85 toward 0.90, a negative change
+        Assert.Equal(-0.05 / 120 / 0.85, atMidnight.homeAsleep, 9)
         ' watching TV rises from 0.20 toward 0.33 after 18:00
         Assert.Equal(-0.13 / 120 / 0.2, tb.GetMarginalChangeInActivities(1080).watchingTV, 9)
     End Sub

@@ -161,8 +161,8 @@ Namespace RogersAndSorenson
         End Function
     End Class
     ''' <summary>
-    ''' Seven activity shares plus a time field. The homeAsleep, indoors, outdoors, inTransit,
-    ''' workingShopping and listeningToRadio setters store any value at or below zero as 0.
+    ''' Seven activity shares plus a time field. Values are stored as given, so a marginal change
+    ''' keeps its sign; callers that need a share of at least zero clamp it themselves.
     ''' </summary>
     Public Class Activities
         Private _homeAsleep As Double
@@ -178,11 +178,7 @@ Namespace RogersAndSorenson
                 Return _homeAsleep
             End Get
             Set(ByVal valueReceived As Double)
-                If valueReceived > 0 Then
-                    _homeAsleep = valueReceived
-                Else
-                    _homeAsleep = 0
-                End If
+                _homeAsleep = valueReceived
             End Set
         End Property
         Public Property indoors() As Double
@@ -190,11 +186,7 @@ Namespace RogersAndSorenson
                 Return _Indoors
             End Get
             Set(ByVal valueReceived As Double)
-                If valueReceived > 0 Then
-                    _Indoors = valueReceived
-                Else
-                    _Indoors = 0
-                End If
+                _Indoors = valueReceived
             End Set
         End Property
         Public Property outdoors() As Double
@@ -202,11 +194,7 @@ Namespace RogersAndSorenson
                 Return _Outdoors
             End Get
             Set(ByVal valueReceived As Double)
-                If valueReceived > 0 Then
-                    _Outdoors = valueReceived
-                Else
-                    _Outdoors = 0
-                End If
+                _Outdoors = valueReceived
             End Set
         End Property
         Public Property inTransit() As Double
@@ -214,11 +202,7 @@ Namespace RogersAndSorenson
                 Return _InTransit
             End Get
             Set(ByVal valueReceived As Double)
-                If valueReceived > 0 Then
-                    _InTransit = valueReceived
-                Else
-                    _InTransit = 0
-                End If
+                _InTransit = valueReceived
             End Set
         End Property
         Public Property workingShopping() As Double
@@ -226,11 +210,7 @@ Namespace RogersAndSorenson
                 Return _workingShopping
             End Get
             Set(ByVal valueReceived As Double)
-                If valueReceived > 0 Then
-                    _workingShopping = valueReceived
-                Else
-                    _workingShopping = 0
-                End If
+                _workingShopping = valueReceived
             End Set
         End Property
         Public Property watchingTV() As Double
@@ -246,11 +226,7 @@ Namespace RogersAndSorenson
                 Return _listeningtoRadio
             End Get
             Set(ByVal valueReceived As Double)
-                If valueReceived > 0 Then
-                    _listeningtoRadio = valueReceived
-                Else
-                    _listeningtoRadio = 0
-                End If
+                _listeningtoRadio = valueReceived
             End Set
         End Property
         Public Property hourOfDay() As Double

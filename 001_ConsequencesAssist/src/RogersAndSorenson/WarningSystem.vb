@@ -279,9 +279,9 @@ Namespace RogersAndSorenson
             Dim prevNonTypicalActivity As Activities = primary0
             Dim sumOfAct As Double
             Dim currTime As Integer
-            ' The loop relies on n passing 0.999. Neither term adds to n once n reaches the
-            ' reachable fraction.
-            Do Until yValues(timeStep - 1) > 0.999 'tagged when 99.9% at risk population remains
+            ' Neither term adds to n once n reaches the reachable fraction capN, so the loop ends
+            ' when n comes within 0.001 of it.
+            Do Until yValues(timeStep - 1) > Me._capN - 0.001 'tagged when 99.9% at risk population remains
                 yValues.Add(GetSmallN(prevNonTypicalActivity, timeStep, yValues(timeStep - 1)))
                 sumOfAct = SumActivities(prevNonTypicalActivity)
                 sumOfAct = If(sumOfAct < 0, 0, sumOfAct)
