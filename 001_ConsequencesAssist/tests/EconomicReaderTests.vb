@@ -88,9 +88,9 @@ Public Class BeaTests
                   "PCPI_SI,Per capita personal income (state)", "TPI_SI,Total personal income (state)")
         web.Write("bea/TableID.csv", "TableID,Description", "numeric,string",
                   "1,Percent Change From Preceding Period in Real GDP", "5,Gross Domestic Product")
-        web.Write("bea/RegionalData.csv", "KeyCode,GeoFips,GeoName,Year,DataValue", "string,string,string,numeric,numeric",
-                  "PCPI_CI,01001,Autauga County,2012,36521", "PCPI_CI,01001,Autauga County,2013,36757",
-                  "TPI_CI,01001,Autauga County,2012,2016893", "PCPI_CI,01003,Baldwin County,2012,37834")
+        web.Write("bea/RegionalData.csv", "KeyCode,GeoFips,GeoName,Year,DataValue,NoteRef", "string,string,string,numeric,numeric,note",
+                  "PCPI_CI,01001,Autauga County,2012,36521,(NA)", "PCPI_CI,01001,Autauga County,2013,36757,",
+                  "TPI_CI,01001,Autauga County,2012,2016893,", "PCPI_CI,01003,Baldwin County,2012,37834,")
         web.Write("bea/NIPA.csv", "TableID,Frequency,Year,LineNumber,LineDescription,DataValue", "numeric,string,numeric,numeric,string,numeric",
                   "5,A,2012,1,Gross domestic product,16155255", "5,A,2012,2,Personal consumption expenditures,11083072",
                   "5,Q,2012,1,Gross domestic product,16041643", "1,A,2012,1,Gross domestic product,2.2")
@@ -113,8 +113,10 @@ Public Class BeaTests
     Public Sub GetData_ByKeyCodeAndByTable()
         Dim reader As New BEA.Reader
         Dim regional = reader.GetData(BEA.Codes.DataSetName.RegionalData, BEA.Codes.KeyCodes.PCPI_CI, "01001", 2012)
-        Assert.Equal({"KeyCode", "GeoFips", "GeoName", "Year", "DataValue"}, regional.GetHeaders)
+        Assert.Equal({"KeyCode", "GeoFips", "GeoName", "Year", "DataValue", "NoteRef"}, regional.GetHeaders)
         Assert.Equal({36521.0}, CType(regional.GetData(4), Double()))
+        ' a column of another data type is kept as text
+        Assert.Equal({"(NA)"}, CType(regional.GetData(5), String()))
         Assert.Equal("RegionalData PCPI_CI 2012", regional.GetTitle)
 
         Dim nipa = reader.GetData(BEA.Codes.DataSetName.NIPA, New BEA.Codes.TableItems(5), "A", 2012, "N")

@@ -38,6 +38,15 @@ Public Class NsiTests
 
         Assert.Equal(32, nsi.GetStats(New PointD(-86.49, 32.56), New PointD(-86.44, 32.51)).PopDay)
         Assert.Equal(4, nsi.GetStats(Ring).PopNight)
+
+        ' coordinates go out with a decimal point where the culture writes a comma
+        Dim culture = Thread.CurrentThread.CurrentCulture
+        Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal(32, nsi.GetStats(New PointD(-86.49, 32.56), New PointD(-86.44, 32.51)).PopDay)
+        Finally
+            Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     Private Function Download(start As Action(Of NSI_Interface)) As NSI_Structures

@@ -113,7 +113,8 @@ Namespace API.BEA
                         Dim temp(numberofrows - 1) As Double
                         output.Add(temp)
                     Case Else'Case datarows
-                        types.Add(GetType(Double))
+                        ' Kept as text, as in the table overload.
+                        types.Add(GetType(String))
                         Dim temp(numberofrows - 1) As String
                         output.Add(temp)
                 End Select
@@ -224,6 +225,8 @@ Namespace API.BEA
                 ' exception below.
                 sheet = book.Worksheets(year.ToString)
             Catch ex As Exception
+                book.Close()
+                excelapp.Quit()
                 Throw New Exception(year.ToString & " is probably not supported")
             End Try
             Dim headers As New List(Of String)

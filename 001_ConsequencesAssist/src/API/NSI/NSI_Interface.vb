@@ -152,22 +152,23 @@ Namespace API.NSI
 
 #Region "Helper Functions"
         ''' <summary>
-        ''' Flattens points to "x1,y1,x2,y2,..." with at most six decimals and trailing zeros
-        ''' dropped; for example (-90.1234567, 30.5) gives "-90.123457,30.5". An empty array throws
-        ''' in Substring because there is no trailing comma to remove.
+        ''' Flattens points to "x1,y1,x2,y2,..." with at most six decimals, trailing zeros dropped
+        ''' and a point as the decimal separator in every culture; for example (-90.1234567, 30.5)
+        ''' gives "-90.123457,30.5". An empty array throws in Substring because there is no trailing
+        ''' comma to remove.
         ''' </summary>
         Private Function ConvertPointsToString(ByVal points() As PointD) As String
             Dim temp As String = ""
             ' Reprojection is skipped only when the input projection already equals EPSG:4326.
             If _InputProjection.IsEqual(_NSIProjection) Then
                 For i = 0 To points.Count - 1
-                    temp &= String.Format("{0:0.######}", points(i).X) & "," & String.Format("{0:0.######}", points(i).Y) & ","
+                    temp &= String.Format(Globalization.CultureInfo.InvariantCulture, "{0:0.######}", points(i).X) & "," & String.Format(Globalization.CultureInfo.InvariantCulture, "{0:0.######}", points(i).Y) & ","
                 Next
             Else
                 Dim pf As New PointFeatures(points)
                 pf.Reproject(_InputProjection, _NSIProjection)
                 For i = 0 To pf.Points.Count - 1
-                    temp &= String.Format("{0:0.######}", pf.Points(i).X) & "," & String.Format("{0:0.######}", pf.Points(i).Y) & ","
+                    temp &= String.Format(Globalization.CultureInfo.InvariantCulture, "{0:0.######}", pf.Points(i).X) & "," & String.Format(Globalization.CultureInfo.InvariantCulture, "{0:0.######}", pf.Points(i).Y) & ","
                 Next
             End If
             Return temp.Substring(0, temp.Length - 1)
@@ -213,6 +214,7 @@ Namespace API.NSI
         End Sub
         Private Sub DataDownloadCompleted(ByVal Sender As Object, ByVal e As System.Net.DownloadDataCompletedEventArgs)
             Dim data As NSI_Structures = Nothing
+            CType(Sender, WebClient).Dispose()
             ' Subscribers learn of the failure before the modal message box blocks.
             If Not IsNothing(e.Error) Then
                 RaiseEvent NSIStructuresDownloadComplete(False, Nothing)
@@ -248,6 +250,8 @@ Namespace API.NSI
             Try
                 WC.DownloadFile(finalurl, path)
             Catch ex As WebException
+                WC.Dispose()
+                File.Delete(path)
                 MsgBox(ex.Message)
                 Return "Failure"
             End Try
