@@ -178,10 +178,9 @@ Partial Public Class ComboBoxWithBrowser
         AddItem(path)
         RaiseEvent FileAdded()
         If Not _displayFullPath Then
-            CmbSelector.SelectedValue = IO.Path.GetFileNameWithoutExtension(path)
-            ' IndexOf returns the first match, so when two files share a name, the earlier entry
-            ' is selected.
-            CmbSelector.SelectedIndex = _FileName.IndexOf(IO.Path.GetFileNameWithoutExtension(path))
+            ' The entry just added is the last, so a file sharing its name with an earlier entry
+            ' still selects its own.
+            CmbSelector.SelectedIndex = _FileName.Count - 1
         Else
             CmbSelector.SelectedValue = path
 

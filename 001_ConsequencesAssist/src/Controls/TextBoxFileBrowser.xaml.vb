@@ -90,14 +90,14 @@ Public Class TextBoxFileBrowser
                 _name = System.IO.Path.GetFileNameWithoutExtension(ofd.FileName)
                 _path = ofd.FileName
                 ' For example, C:\data\roads.shp shows as "roads". A bare name has no directory,
-                ' so TextChanged then raises nothing.
+                ' so TextChanged then raises nothing and the selection is raised here; a full path
+                ' raises it through TextChanged.
                 If _displayPath = False Then
                     Me.TxtFile.Text = _name
+                    RaiseEvent SelectionMade(_path, _name)
                 Else
                     Me.TxtFile.Text = _path
                 End If
-
-                RaiseEvent SelectionMade(_path, _name)
             End If
         End If
 
@@ -106,7 +106,8 @@ Public Class TextBoxFileBrowser
     Private Sub TxtFile_TextChanged(sender As System.Object, e As System.Windows.Controls.TextChangedEventArgs) Handles TxtFile.TextChanged
         ' Typed text is only checked when it holds the full path.
         If _displayPath = True Then
-            If Me.TxtFile.Text <> "" Then
+            ' Text with characters no path may hold, such as quotes, is not a path yet.
+            If Me.TxtFile.Text <> "" AndAlso Me.TxtFile.Text.IndexOfAny(IO.Path.GetInvalidPathChars) = -1 Then
                 Dim pathToFile As String = IO.Path.GetDirectoryName(Me.TxtFile.Text)
                 If IO.Directory.Exists(pathToFile) Then
                     ' When FileExists is True the file itself must exist. Otherwise only its

@@ -54,10 +54,12 @@ Public Class TextBoxFolderBrowser
     End Sub
 
     Private Sub TxtFile_TextChanged(sender As System.Object, e As System.Windows.Controls.TextChangedEventArgs) Handles TxtFile.TextChanged
-        If Me.TxtFile.Text <> "" Then
-            ' Only the parent must exist, so C:\data\new is reported when only C:\data exists.
+        ' Text with characters no path may hold, such as quotes, is not a path yet.
+        If Me.TxtFile.Text <> "" AndAlso Me.TxtFile.Text.IndexOfAny(IO.Path.GetInvalidPathChars) = -1 Then
+            ' Only the parent must exist, so C:\data\new is reported when only C:\data exists. A
+            ' drive root has no parent and is reported when it exists.
             Dim pathToFile As String = IO.Path.GetDirectoryName(Me.TxtFile.Text)
-            If IO.Directory.Exists(pathToFile) Then
+            If IO.Directory.Exists(pathToFile) OrElse IO.Directory.Exists(Me.TxtFile.Text) Then
                 _path = Me.TxtFile.Text
                 RaiseEvent SelectionMade(_path)
             End If

@@ -79,7 +79,7 @@ Namespace Controls
 
                 Dim nTempCurveLineSeries As New OxyPlot.Series.LineSeries With {.Title = "Time Series", .MarkerType = OxyPlot.MarkerType.Circle, .Color = OxyPlot.OxyColors.Blue}
 
-                nTempCurveLineSeries.TrackerFormatString = "Time of Day: {2:MM-dd-yyyy HH:mm}" & vbLf & "Value: {3:0.00}"
+                nTempCurveLineSeries.TrackerFormatString = "Time of Day: {2:MM-dd-yyyy HH:mm}" & vbLf & "Value: {4:0.00}"
                 Me.CurvePlotModel.Series.Add(nTempCurveLineSeries)
 
                 Me.CurvePlot.Model = Me.CurvePlotModel

@@ -394,7 +394,7 @@ Namespace Controls.SupportingObjects
                                                                      tmpCentral,
                                                                      tmpCentral,
                                                                      tmpCentral,
-                                                                     tmpCentral,
+                                                                     "0",
                                                                      String.Format("{0:0.#####}", CType(Curve.Y(I), Statistics.Uniform).GetMin),
                                                                      String.Format("{0:0.#####}", CType(Curve.Y(I), Statistics.Uniform).GetMax))
                         Next

@@ -21,6 +21,7 @@ Public Class PercentOfMeanUncertainty
         End Get
         Set(value As Boolean)
             _HasNormal = value
+            If value = False Then UncertaintyComboBox.Items.Remove(NormalComboItem)
         End Set
     End Property
     Private _HasTriangular As Boolean = True
@@ -30,6 +31,7 @@ Public Class PercentOfMeanUncertainty
         End Get
         Set(value As Boolean)
             _HasTriangular = value
+            If value = False Then UncertaintyComboBox.Items.Remove(TriangularComboItem)
         End Set
     End Property
     Private _HasUniform As Boolean = True
@@ -39,6 +41,7 @@ Public Class PercentOfMeanUncertainty
         End Get
         Set(value As Boolean)
             _HasUniform = value
+            If value = False Then UncertaintyComboBox.Items.Remove(UniformComboItem)
         End Set
     End Property
 
@@ -47,8 +50,8 @@ Public Class PercentOfMeanUncertainty
         ' This call is required by the designer.
         InitializeComponent()
 
-        ' These flags are read only here, so changing them after construction leaves the combo
-        ' items as they are.
+        ' The flags are all True here; one set to False later, as markup does after construction,
+        ' removes its item in the setter.
         If HasNormal = False Then UncertaintyComboBox.Items.Remove(NormalComboItem)
         If HasTriangular = False Then UncertaintyComboBox.Items.Remove(TriangularComboItem)
         If HasUniform = False Then UncertaintyComboBox.Items.Remove(UniformComboItem)
@@ -156,15 +159,15 @@ Public Class PercentOfMeanUncertainty
                 ' Setting SelectedItem raises SelectionChanged, which shows the panels for this
                 ' type.
                 UncertaintyComboBox.SelectedItem = NormalComboItem
-                StdDevTextBox.Text = String.Format("{0:0.#####}", CType(TheData, Statistics.Normal).GetStDev.ToString)
+                StdDevTextBox.Text = String.Format("{0:0.#####}", CType(TheData, Statistics.Normal).GetStDev)
             Case GetType(Statistics.Triangular)
                 UncertaintyComboBox.SelectedItem = TriangularComboItem
-                TriangleMinTextBox.Text = String.Format("{0:0.#####}", CType(TheData, Statistics.Triangular).getMin.ToString)
-                TriangleMaxTextBox.Text = String.Format("{0:0.#####}", CType(TheData, Statistics.Triangular).getMax.ToString)
+                TriangleMinTextBox.Text = String.Format("{0:0.#####}", CType(TheData, Statistics.Triangular).getMin)
+                TriangleMaxTextBox.Text = String.Format("{0:0.#####}", CType(TheData, Statistics.Triangular).getMax)
             Case GetType(Statistics.Uniform)
                 UncertaintyComboBox.SelectedItem = UniformComboItem
-                UniformMinTextBox.Text = String.Format("{0:0.#####}", CType(TheData, Statistics.Uniform).GetMin.ToString)
-                UniformMaxTextBox.Text = String.Format("{0:0.#####}", CType(TheData, Statistics.Uniform).GetMax.ToString)
+                UniformMinTextBox.Text = String.Format("{0:0.#####}", CType(TheData, Statistics.Uniform).GetMin)
+                UniformMaxTextBox.Text = String.Format("{0:0.#####}", CType(TheData, Statistics.Uniform).GetMax)
         End Select
     End Sub
 

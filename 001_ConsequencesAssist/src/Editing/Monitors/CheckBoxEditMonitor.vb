@@ -4,8 +4,8 @@ Imports System.Windows
 
 Namespace Editing.Monitors
     ''' <summary>
-    ''' Records user checks of one CheckBox as undoable actions and replays them. _programmatic
-    ''' keeps a replay from being recorded again as a new user action.
+    ''' Records user checks and unchecks of one CheckBox as undoable actions and replays them.
+    ''' _programmatic keeps a replay from being recorded again as a new user action.
     ''' </summary>
     Public Class CheckBoxEditMonitor
         Inherits EditMonitor
@@ -14,11 +14,12 @@ Namespace Editing.Monitors
             _control = control
             ' create undo/redo actions based on user input
             AddHandler control.Checked, AddressOf Me.checked
+            AddHandler control.Unchecked, AddressOf Me.checked
         End Sub
 
         ''' <summary>
-        ''' Only Checked is subscribed, so this runs when the box becomes checked. The old value is
-        ''' the negation of IsChecked and the new value is IsChecked itself.
+        ''' Runs when the box becomes checked or unchecked. The old value is the negation of
+        ''' IsChecked and the new value is IsChecked itself.
         ''' </summary>
         Public Sub checked(sender As Object, e As RoutedEventArgs)
 

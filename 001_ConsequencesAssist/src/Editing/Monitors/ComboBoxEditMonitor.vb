@@ -90,6 +90,9 @@ Namespace Editing.Monitors
                 OnUserAddedAction(newaction)
 
             End If
+            ' Kept after every change, by keyboard or replay too, so the next action's earlier
+            ' value is the item shown now.
+            _previousSelection = _control.SelectedItem
         End Sub
 
     End Class
