@@ -50,10 +50,10 @@ namespace DSSIO
 
         #region ZRPD and ZRPDD
         [DllImport("HECLIB.dll", EntryPoint = "ZRPD_", ExactSpelling = true, CharSet = CharSet.Ansi, SetLastError = true)]
-        protected static extern void ZRPD(ref int IFLTAB, string CPATH, ref int NORD, ref int NCURVE, ref int Horiz, Byte[] C1Unit, Byte[] C1Type, Byte[] C2Unit, Byte[] C2Type, ref float Values, ref int KVals, ref int NVals, Byte[] CLabel, ref int KLabel, ref bool Label, ref int HEADU, ref int HKeadU, ref int NHEADU, ref int ISTAT, int len_CPath, int len_C1Unit, int len_C1Type, int len_C2Unit, int len_C2Type, int len_CLabel);
+        protected static extern void ZRPD(ref int IFLTAB, string CPATH, ref int NORD, ref int NCURVE, ref int Horiz, Byte[] C1Unit, Byte[] C1Type, Byte[] C2Unit, Byte[] C2Type, ref float Values, ref int KVals, ref int NVals, Byte[] CLabel, ref int KLabel, ref bool Label, ref int HEADU, ref int KHEADU, ref int NHEADU, ref int ISTAT, int len_CPath, int len_C1Unit, int len_C1Type, int len_C2Unit, int len_C2Type, int len_CLabel);
 
         [DllImport("HECLIB.dll", EntryPoint = "ZRPDD_", ExactSpelling = true, CharSet = CharSet.Ansi, SetLastError = true)]
-        protected static extern void ZRPDD(ref int IFLTAB, string CPATH, ref int NORD, ref int NCURVE, ref int Horiz, Byte[] C1Unit, Byte[] C1Type, Byte[] C2Unit, Byte[] C2Type, ref double Values, ref int KVals, ref int NVals, Byte[] CLabel, ref int KLabel, ref bool Label, ref int HEADU, ref int HKeadU, ref int NHEADU, ref int ISTAT, int len_CPath, int len_C1Unit, int len_C1Type, int len_C2Unit, int len_C2Type, int len_CLabel);
+        protected static extern void ZRPDD(ref int IFLTAB, string CPATH, ref int NORD, ref int NCURVE, ref int Horiz, Byte[] C1Unit, Byte[] C1Type, Byte[] C2Unit, Byte[] C2Type, ref double Values, ref int KVals, ref int NVals, Byte[] CLabel, ref int KLabel, ref bool Label, ref int HEADU, ref int KHEADU, ref int NHEADU, ref int ISTAT, int len_CPath, int len_C1Unit, int len_C1Type, int len_C2Unit, int len_C2Type, int len_CLabel);
         #endregion
 
         [DllImport("HECLIB.dll", EntryPoint = "ZSPD_", ExactSpelling = true, CharSet = CharSet.Ansi, SetLastError = true)]
@@ -310,7 +310,7 @@ namespace DSSIO
                     {
                         if (tempPath == "")
                         {
-                            tempPath = (string)Path.GetTempPath();
+                            tempPath = Path.GetTempPath();
                         }
                         DSSMessageLog = tempPath + System.DateTime.Now.Month + "-" + System.DateTime.Now.Day + "_at_" + hour + min + ".log";
                     }
@@ -418,12 +418,12 @@ namespace DSSIO
                     // A D part written as a range, such as "01JAN2000 - 31DEC2000", is cut back to
                     // its first date, "01JAN2000", and looked up again. With no " - " in the D
                     // part, the path is reported as not found.
-                    int underscorePos = DSSReader.GetIndexOf(parts[3], " - ");
-                    if (underscorePos == -1)
+                    int rangeSeparatorPos = DSSReader.GetIndexOf(parts[3], " - ");
+                    if (rangeSeparatorPos == -1)
                     {
                         throw new Exception("Path not found.");
                     }
-                    parts[3] = parts[3].Substring(0, underscorePos);
+                    parts[3] = parts[3].Substring(0, rangeSeparatorPos);
                     path = "/" + parts[0] + "/" + parts[1] + "/" + parts[2] + "/" + parts[3] + "/" + parts[4] + "/" + parts[5] + "/";
                     ZDTYPE(ref IFLTAB[0], path, ref size, ref LExist, CDType, ref dType, path.Length, CDType.Length);
                     if (!LExist)
@@ -481,36 +481,36 @@ namespace DSSIO
                 {
                     dsdStrm.ReadLine();
                 }
-                string pathLine1 = dsdStrm.ReadLine();
-                int aStart = DSSReader.GetIndexOf(pathLine1, "A Part");
-                int bStart = DSSReader.GetIndexOf(pathLine1, "B Part");
-                int cStart = DSSReader.GetIndexOf(pathLine1, "C Part");
-                int dStart = DSSReader.GetIndexOf(pathLine1, "D Part");
-                int eStart = DSSReader.GetIndexOf(pathLine1, "E Part");
-                int fStart = DSSReader.GetIndexOf(pathLine1, "F Part");
+                string pathLine = dsdStrm.ReadLine();
+                int aStart = DSSReader.GetIndexOf(pathLine, "A Part");
+                int bStart = DSSReader.GetIndexOf(pathLine, "B Part");
+                int cStart = DSSReader.GetIndexOf(pathLine, "C Part");
+                int dStart = DSSReader.GetIndexOf(pathLine, "D Part");
+                int eStart = DSSReader.GetIndexOf(pathLine, "E Part");
+                int fStart = DSSReader.GetIndexOf(pathLine, "F Part");
 
                 // The line after the titles is skipped, so the first data row is the second line
                 // read here.
-                pathLine1 = dsdStrm.ReadLine();
-                pathLine1 = dsdStrm.ReadLine();
-                while (pathLine1 != null)
+                pathLine = dsdStrm.ReadLine();
+                pathLine = dsdStrm.ReadLine();
+                while (pathLine != null)
                 {
                     // Columns in the .dsd file run A, B, C, F, E, D from left to right. So C ends
                     // where F starts, F ends where E starts, E ends where D starts, and D runs to
                     // the end of the line.
-                    origParts[0] = pathLine1.Substring(aStart, bStart - aStart - 1).TrimEnd();
-                    origParts[1] = pathLine1.Substring(bStart, cStart - bStart - 1).TrimEnd();
-                    origParts[2] = pathLine1.Substring(cStart, fStart - cStart - 1).TrimEnd();
-                    origParts[3] = pathLine1.Substring(dStart).TrimEnd();
-                    origParts[4] = pathLine1.Substring(eStart, dStart - eStart - 1).TrimEnd();
-                    origParts[5] = pathLine1.Substring(fStart, eStart - fStart - 1).TrimEnd();
+                    origParts[0] = pathLine.Substring(aStart, bStart - aStart - 1).TrimEnd();
+                    origParts[1] = pathLine.Substring(bStart, cStart - bStart - 1).TrimEnd();
+                    origParts[2] = pathLine.Substring(cStart, fStart - cStart - 1).TrimEnd();
+                    origParts[3] = pathLine.Substring(dStart).TrimEnd();
+                    origParts[4] = pathLine.Substring(eStart, dStart - eStart - 1).TrimEnd();
+                    origParts[5] = pathLine.Substring(fStart, eStart - fStart - 1).TrimEnd();
                     // cleanParts carries each part's last real value from row to row, so a repeat
                     // marker can be replaced by the value from the row above.
                     for (int z = 0; z < 6; z++)
                         FormatPathPart(ref origParts[z], ref cleanParts[z]);
                     string cpath = "/" + origParts[0] + "/" + origParts[1] + "/" + origParts[2] + "/" + origParts[3] + "/" + origParts[4] + "/" + origParts[5] + "/";
                     foundPaths.Add(cpath);
-                    pathLine1 = dsdStrm.ReadLine();
+                    pathLine = dsdStrm.ReadLine();
                 }
                 dsdStrm.Close();
                 return foundPaths.ToArray();
@@ -562,19 +562,19 @@ namespace DSSIO
             }
             else
             {
-                string nullString = "";
+                string repeatMarker = "";
                 // Builds a repeat marker of the same length as the part, made of alternating '-'
                 // and ' ' characters. For example, a 5-character part gives "- - -".
                 for (int z = 0; z < pathPart.Length; z++)
                 {
                     if (z % 2 == 0)
-                        nullString += "-";
+                        repeatMarker += "-";
                     else
-                        nullString += " ";
+                        repeatMarker += " ";
                 }
                 // A part equal to the repeat marker takes the previous row's value. Any other part
                 // becomes the new remembered value.
-                if (pathPart == nullString)
+                if (pathPart == repeatMarker)
                     pathPart = prevPathPart;
                 else
                     prevPathPart = pathPart;
@@ -624,22 +624,22 @@ namespace DSSIO
             DateTime fileStartDate;
             DateTime fileEndDate;
             bool recordExists = false;
-            string[] EBlockDates = null;
-            string newEPart = "";
-            string ogEPart = "";
+            string[] DPartDates = null;
+            string startDPart = "";
+            string endDPart = "";
             // A D part written as "start - end" is split. The first date forms the path read from,
             // and the second date forms a second path used only to find the end time.
             if (pp[3].Contains("-"))
             {
-                EBlockDates = pp[3].Split('-');
-                newEPart = EBlockDates[0].Trim();
-                ogEPart = EBlockDates[1].Trim();
+                DPartDates = pp[3].Split('-');
+                startDPart = DPartDates[0].Trim();
+                endDPart = DPartDates[1].Trim();
             }
             else
             {
-                newEPart = pp[3].Trim();
+                startDPart = pp[3].Trim();
             }
-            pp[3] = newEPart;
+            pp[3] = startDPart;
             path = DSSReader.CombinePathParts(pp);
             int fileStartJulian = 0;
             int fileStartMinutes = 0;
@@ -647,7 +647,7 @@ namespace DSSIO
             int fileEndMinutes = 0;
             bool containsQuality = false;
             bool isDouble = false;
-            if (string.IsNullOrEmpty(ogEPart))
+            if (string.IsNullOrEmpty(endDPart))
             {
                 GetTimeSeriesInfo(path, ref fileStartJulian, ref fileStartMinutes, ref fileEndJulian, ref fileEndMinutes, ref DataUnits, ref DataType, ref containsQuality, ref isDouble, ref recordExists);
                 fileStartDate = Time.JulianDaysToDateTime(fileStartJulian).AddMinutes(fileStartMinutes);
@@ -660,9 +660,9 @@ namespace DSSIO
                 // only the second lookup.
                 GetTimeSeriesInfo(path, ref fileStartJulian, ref fileStartMinutes, ref fileEndJulian, ref fileEndMinutes, ref DataUnits, ref DataType, ref containsQuality, ref isDouble, ref recordExists);
                 fileStartDate = Time.JulianDaysToDateTime(fileStartJulian).AddMinutes(fileStartMinutes);
-                pp[3] = ogEPart;
-                string secondEPath = DSSReader.CombinePathParts(pp);
-                GetTimeSeriesInfo(secondEPath, ref fileStartJulian, ref fileStartMinutes, ref fileEndJulian, ref fileEndMinutes, ref DataUnits, ref DataType, ref containsQuality, ref isDouble, ref recordExists);
+                pp[3] = endDPart;
+                string endPath = DSSReader.CombinePathParts(pp);
+                GetTimeSeriesInfo(endPath, ref fileStartJulian, ref fileStartMinutes, ref fileEndJulian, ref fileEndMinutes, ref DataUnits, ref DataType, ref containsQuality, ref isDouble, ref recordExists);
                 fileEndDate = Time.JulianDaysToDateTime(fileEndJulian).AddMinutes(fileEndMinutes);
             }
 
@@ -1463,38 +1463,34 @@ namespace DSSIO
                 path = CombinePathParts(pathParts);
                 PathDataType(path, ref mvals, ref DataType);
             }
-            int[] minutes = new int[1];
+            int[] readDoubles = new int[1];
             float[] vals = new float[mvals];
             double[] valsD = new double[1];
-            bool lngFlags = false;
-            int[] qualCodes = new int[mvals];
+            bool getDoubles = false;
+            int[] timeOffsets = new int[mvals];
             byte[] type = new byte[8];
             byte[] units = new byte[8];
             byte[] supp = new byte[1000];
             // The time zone name buffer is only 3 bytes, so longer names come back cut off.
             byte[] tzone = new byte[3];
             int istat = 0;
-            // startSecond and endSecond hold whole day numbers, and startMinutes and endMinutes
-            // hold the truncated minutes past midnight.
-            int startSecond = (int)Math.Truncate(Time.DateTimeToJulianDays(StartDT));
-            int startMinutes = (int)TimeSpan.FromDays(Time.DateTimeToJulianDays(StartDT) - startSecond).TotalMinutes;
-            int endSecond = (int)Math.Truncate(Time.DateTimeToJulianDays(EndDT));
-            int endMinutes = (int)TimeSpan.FromDays(Time.DateTimeToJulianDays(EndDT) - endSecond).TotalMinutes;
+            // startMinutes and endMinutes hold the truncated minutes past midnight.
+            int startJulian = (int)Math.Truncate(Time.DateTimeToJulianDays(StartDT));
+            int startMinutes = (int)TimeSpan.FromDays(Time.DateTimeToJulianDays(StartDT) - startJulian).TotalMinutes;
+            int endJulian = (int)Math.Truncate(Time.DateTimeToJulianDays(EndDT));
+            int endMinutes = (int)TimeSpan.FromDays(Time.DateTimeToJulianDays(EndDT) - endJulian).TotalMinutes;
             int tzoneOffset = 0;
             int ntot = 0;
-            bool useFlags = true;
+            bool beginJulian = true;
             int[] flags = new int[1];
-            int[] qualities = new int[1];
-            bool qualityArrayReturned = false;
+            int[] flagsRead = new int[1];
+            bool useFlags = false;
             Coords = new double[3];
-            int numCoordValues = Coords.Length;
             int[] coordInfo = new int[6];
             bool GetCoordinateDescription = true;
             bool InFlag = false;
 
-            // The time array is written into qualCodes, which sits in the time-array position of
-            // the call. That is why the times are copied from qualCodes below.
-            ZRITSC(ref IFLTAB[0], path, ref startSecond, ref startMinutes, ref endSecond, ref endMinutes, ref lngFlags, ref minutes[0], ref qualCodes[0], ref vals[0], ref valsD[0], ref mvals, ref ntot, ref useFlags, ref flags[0], ref qualityArrayReturned, ref qualities[0], units, type, supp, ref tzoneOffset, tzone, ref Coords[0], ref coordInfo[0], ref GetCoordinateDescription, ref InFlag, ref istat, path.Length, units.Length, type.Length, supp.Length, tzone.Length);
+            ZRITSC(ref IFLTAB[0], path, ref startJulian, ref startMinutes, ref endJulian, ref endMinutes, ref getDoubles, ref readDoubles[0], ref timeOffsets[0], ref vals[0], ref valsD[0], ref mvals, ref ntot, ref beginJulian, ref flags[0], ref useFlags, ref flagsRead[0], units, type, supp, ref tzoneOffset, tzone, ref Coords[0], ref coordInfo[0], ref GetCoordinateDescription, ref InFlag, ref istat, path.Length, units.Length, type.Length, supp.Length, tzone.Length);
 
             if(coordInfo.Length >= 4)
             {
@@ -1507,9 +1503,9 @@ namespace DSSIO
             Values = new float[ntot];
             Array.Copy(vals, Values, ntot);
             int[] times = new int[ntot];
-            Array.Copy(qualCodes, times, ntot);
-            // The returned times are converted relative to the start day number, startSecond.
-            Times = Time.JulianDaysToDateTime(startSecond, times);
+            Array.Copy(timeOffsets, times, ntot);
+            // The returned times are converted relative to the start day number.
+            Times = Time.JulianDaysToDateTime(startJulian, times);
             DataUnits = enc.GetString(units).Trim();
             DataType = enc.GetString(type).Trim();
             SupplementalInfo = enc.GetString(supp).Trim();
@@ -1586,33 +1582,32 @@ namespace DSSIO
                 path = CombinePathParts(pathParts);
                 PathDataType(path, ref mvals, ref DataType);
             }
-            int[] minutes = new int[1];
+            int[] readDoubles = new int[1];
             float[] vals = new float[1];
             double[] valsD = new double[mvals];
-            bool lngFlags = true;
-            int[] qualCodes = new int[mvals];
+            bool getDoubles = true;
+            int[] timeOffsets = new int[mvals];
             byte[] type = new byte[8];
             byte[] units = new byte[8];
             byte[] supp = new byte[1000];
             byte[] tzone = new byte[3];
             int istat = 0;
-            int startSecond = (int)Math.Truncate(Time.DateTimeToJulianDays(StartDT));
-            int startMinutes = (int)TimeSpan.FromDays(Time.DateTimeToJulianDays(StartDT) - startSecond).TotalMinutes;
-            int endSecond = (int)Math.Truncate(Time.DateTimeToJulianDays(EndDT));
-            int endMinutes = (int)TimeSpan.FromDays(Time.DateTimeToJulianDays(EndDT) - endSecond).TotalMinutes;
+            int startJulian = (int)Math.Truncate(Time.DateTimeToJulianDays(StartDT));
+            int startMinutes = (int)TimeSpan.FromDays(Time.DateTimeToJulianDays(StartDT) - startJulian).TotalMinutes;
+            int endJulian = (int)Math.Truncate(Time.DateTimeToJulianDays(EndDT));
+            int endMinutes = (int)TimeSpan.FromDays(Time.DateTimeToJulianDays(EndDT) - endJulian).TotalMinutes;
             int tzoneOffset = 0;
             int ntot = 0;
-            bool useFlags = true;
+            bool beginJulian = true;
             int[] flags = new int[1];
-            int[] qualities = new int[1];
-            bool qualityArrayReturned = false;
+            int[] flagsRead = new int[1];
+            bool useFlags = false;
             Coords = new double[3];
-            int numCoordValues = Coords.Length;
             int[] coordInfo = new int[6];
             bool GetCoordinateDescription = true;
             bool InFlag = false;
 
-            ZRITSC(ref IFLTAB[0], path, ref startSecond, ref startMinutes, ref endSecond, ref endMinutes, ref lngFlags, ref minutes[0], ref qualCodes[0], ref vals[0], ref valsD[0], ref mvals, ref ntot, ref useFlags, ref flags[0], ref qualityArrayReturned, ref qualities[0], units, type, supp, ref tzoneOffset, tzone, ref Coords[0], ref coordInfo[0], ref GetCoordinateDescription, ref InFlag, ref istat, path.Length, units.Length, type.Length, supp.Length, tzone.Length);
+            ZRITSC(ref IFLTAB[0], path, ref startJulian, ref startMinutes, ref endJulian, ref endMinutes, ref getDoubles, ref readDoubles[0], ref timeOffsets[0], ref vals[0], ref valsD[0], ref mvals, ref ntot, ref beginJulian, ref flags[0], ref useFlags, ref flagsRead[0], units, type, supp, ref tzoneOffset, tzone, ref Coords[0], ref coordInfo[0], ref GetCoordinateDescription, ref InFlag, ref istat, path.Length, units.Length, type.Length, supp.Length, tzone.Length);
 
             if (coordInfo.Length >= 4)
             {
@@ -1625,8 +1620,8 @@ namespace DSSIO
             Values = new double[ntot];
             Array.Copy(valsD, Values, ntot);
             int[] times = new int[ntot];
-            Array.Copy(qualCodes, times, ntot);
-            Times = Time.JulianDaysToDateTime(startSecond, times);
+            Array.Copy(timeOffsets, times, ntot);
+            Times = Time.JulianDaysToDateTime(startJulian, times);
             DataUnits = enc.GetString(units).Trim();
             DataType = enc.GetString(type).Trim();
             SupplementalInfo = enc.GetString(supp).Trim();
@@ -1712,16 +1707,16 @@ namespace DSSIO
                 throw new Exception("Only 1 curve allowed for this function");
             X = new float[nord];
             Y = new float[nord];
-            int tempzIndex;
+            int i;
             // The first nord entries are X, and the next nord entries are Y. For example, with
             // nord = 3, X is Values[0..2] and Y is Values[3..5].
-            for (tempzIndex = 0; tempzIndex < nord; tempzIndex++)
+            for (i = 0; i < nord; i++)
             {
-                X[tempzIndex] = Values[tempzIndex];
+                X[i] = Values[i];
             }
-            for (tempzIndex = nord; tempzIndex < (2 * nord); tempzIndex++)
+            for (i = nord; i < (2 * nord); i++)
             {
-                Y[tempzIndex - nord] = Values[tempzIndex];
+                Y[i - nord] = Values[i];
             }
             string temp = enc.GetString(cu1);
             xUnits = temp.Trim();
@@ -1790,14 +1785,14 @@ namespace DSSIO
                 throw new Exception("Only 1 curve allowed for this function");
             X = new double[nord];
             Y = new double[nord];
-            int tempzIndex;
-            for (tempzIndex = 0; tempzIndex < nord; tempzIndex++)
+            int i;
+            for (i = 0; i < nord; i++)
             {
-                X[tempzIndex] = Values[tempzIndex];
+                X[i] = Values[i];
             }
-            for (tempzIndex = nord; tempzIndex < (2 * nord); tempzIndex++)
+            for (i = nord; i < (2 * nord); i++)
             {
-                Y[tempzIndex - nord] = Values[tempzIndex];
+                Y[i - nord] = Values[i];
             }
             string temp = enc.GetString(cu1);
             xUnits = temp.Trim();
@@ -2049,13 +2044,13 @@ namespace DSSIO
 
             CatalogTable.Clear();
             System.IO.StreamReader stRead = new System.IO.StreamReader(dssCatPath);
-            string line1;
-            while ((line1 = stRead.ReadLine()) != null)
+            string line;
+            while ((line = stRead.ReadLine()) != null)
             {
                 // The header line is matched with all spaces removed. The line after it is
                 // skipped, and every later line is treated as a record.
-                line1 = line1.Replace(" ", "");
-                if (line1 == "NumberTagProgramDateTimeTypeVersDataRecordPathname")
+                line = line.Replace(" ", "");
+                if (line == "NumberTagProgramDateTimeTypeVersDataRecordPathname")
                 {
                     stRead.ReadLine();
                     break;
@@ -2063,19 +2058,19 @@ namespace DSSIO
             }
             System.Data.DataRow dtRow; //add rows here
             int rowIndex = 1;
-            while ((line1 = stRead.ReadLine()) != null)
+            while ((line = stRead.ReadLine()) != null)
             {
                 dtRow = CatalogTable.NewRow();
                 // The pathname starts at column 56. Splitting it on '/' leaves an empty entry at
                 // 0, so parts A–F sit at indices 1–6.
-                string line1Substring = line1.Substring(56);
-                string[] split1 = line1Substring.Split('/');
-                dtRow[0] = split1[1];
-                dtRow[1] = split1[2];
-                dtRow[2] = split1[3];
-                dtRow[3] = split1[4];
-                dtRow[4] = split1[5];
-                dtRow[5] = split1[6];
+                string pathname = line.Substring(56);
+                string[] pathParts = pathname.Split('/');
+                dtRow[0] = pathParts[1];
+                dtRow[1] = pathParts[2];
+                dtRow[2] = pathParts[3];
+                dtRow[3] = pathParts[4];
+                dtRow[4] = pathParts[5];
+                dtRow[5] = pathParts[6];
                 dtRow[6] = rowIndex++;
                 CatalogTable.Rows.Add(dtRow);
             }
@@ -2106,7 +2101,6 @@ namespace DSSIO
             // First and last paths come back in 199-byte blank-padded buffers and are trimmed.
             byte[] firstP = new byte[199];
             byte[] lastP = new byte[199];
-            byte[] cpath = enc.GetBytes(path);
             ZTSRANGE(ref IFLTAB[0], path, ref searchLength, firstP, lastP, ref numFound, path.Length, firstP.Length, lastP.Length);
             // A count of -1 signals a library error and is raised as an exception.
             if (numFound == -1)
@@ -2159,7 +2153,7 @@ namespace DSSIO
                         {
                             // Linear interpolation between the neighbouring points. For example,
                             // 10 at t=0 and 20 at t=1 gives 12.5 at t=0.25.
-                            double intV = (double)values[z - 1] + (double)(values[z] - values[z - 1]) / (double)(julVal[z] - julVal[z - 1]) * (double)(profTime - julVal[z - 1]);
+                            double intV = values[z - 1] + (values[z] - values[z - 1]) / (julVal[z] - julVal[z - 1]) * (profTime - julVal[z - 1]);
                             value = Convert.ToSingle(intV);
                         }
                         else
@@ -2169,7 +2163,7 @@ namespace DSSIO
                 }
             }
             // The result is rounded to two decimals. A NaN value stays NaN.
-            value = Convert.ToSingle(Math.Round((double)value,2));
+            value = Convert.ToSingle(Math.Round(value,2));
             return value;
         }
 
@@ -2185,13 +2179,13 @@ namespace DSSIO
             dssCatPath = dssCatPath.Insert(dssCatPath.Length - 1, "c");
             dssCatPath = dssCatPath.Remove(dssCatPath.Length - 1);
 
-            string dssDirectory = fullFileName;
-            dssDirectory = dssDirectory.Insert(dssDirectory.Length - 1, "d");
-            dssDirectory = dssDirectory.Remove(dssDirectory.Length - 1);
+            string dsdPath = fullFileName;
+            dsdPath = dsdPath.Insert(dsdPath.Length - 1, "d");
+            dsdPath = dsdPath.Remove(dsdPath.Length - 1);
             if (tempPath != "")
             {
                 System.IO.File.Delete(tempPath + dssCatPath.Split('\\')[dssCatPath.Split('\\').Length - 1]);
-                System.IO.File.Delete(tempPath + dssDirectory.Split('\\')[dssDirectory.Split('\\').Length - 1]);
+                System.IO.File.Delete(tempPath + dsdPath.Split('\\')[dsdPath.Split('\\').Length - 1]);
             }
         }
 

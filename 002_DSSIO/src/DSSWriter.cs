@@ -129,11 +129,11 @@ namespace DSSIO
             // The start time is sent as a date string such as "01SEP2009" and a time string such
             // as "0930"; seconds are dropped.
             Time.DateTimeToString(firstEntryTime, ref DateString, ref TimeString);
-            Int32 pathName = 0;
+            Int32 plan = 0;
             Int32 status = 0;
             // The trailing lengths give the native routine the size of each string argument and
             // must stay in the same order as the strings.
-            ZSRTS(ref IFLTAB[0], Path, DateString, TimeString, ref maxValues, ref values[0], dataUnits, dataType, ref pathName, ref status, Path.Length, DateString.Length, TimeString.Length, dataUnits.Length, dataType.Length);
+            ZSRTS(ref IFLTAB[0], Path, DateString, TimeString, ref maxValues, ref values[0], dataUnits, dataType, ref plan, ref status, Path.Length, DateString.Length, TimeString.Length, dataUnits.Length, dataType.Length);
             switch (status)
             {
                 //zsrts return codes
@@ -296,7 +296,7 @@ namespace DSSIO
             
             // One curve is written, so the Y block holds exactly numb_ordinates values.
             Int32 nCurve = 1; //number of curves to be written in this path, for multiple Y inputs
-            Int32 lency = 1;
+            Int32 horizontal = 1;
             int j;
 
 
@@ -311,9 +311,9 @@ namespace DSSIO
                 passArray[j] = X[j];
             for (j = numb_ordinates; j < 2 * numb_ordinates; j++)
                 passArray[j] = Y[j - numb_ordinates];
-            Int32[] labelLength = new Int32[1];
-            Int32 TEST1 = 0;
-            Int32 TEST2 = 0;
+            Int32[] userHeader = new Int32[1];
+            Int32 userHeaderCount = 0;
+            Int32 plan = 0;
             bool hasLabel;
             // An empty label sets the flag to false so the native routine ignores the label text.
             if (label.Length == 0)
@@ -325,7 +325,7 @@ namespace DSSIO
 
             // Only passArray[0] is passed; the native routine reads 2 * numb_ordinates values from
             // it.
-            ZSPD(ref IFLTAB[0], Path, ref numb_ordinates, ref nCurve, ref lency, xUnits, xType, yUnits, yType, ref passArray[0], label,  ref hasLabel, ref labelLength[0], ref TEST1, ref TEST2, ref status, Path.Length, xUnits.Length, xType.Length, yUnits.Length, yType.Length, label.Length);
+            ZSPD(ref IFLTAB[0], Path, ref numb_ordinates, ref nCurve, ref horizontal, xUnits, xType, yUnits, yType, ref passArray[0], label,  ref hasLabel, ref userHeader[0], ref userHeaderCount, ref plan, ref status, Path.Length, xUnits.Length, xType.Length, yUnits.Length, yType.Length, label.Length);
             switch (status)
             {
                 //ZSPD return codes
@@ -372,38 +372,38 @@ namespace DSSIO
             Int32 numberValues = values.Length;
             // The flag pair tells the native routine which of the two value buffers to read; here
             // the floats in values are read and doubleStore is only a one-element placeholder.
-            Boolean hasSingle = false;
+            Boolean useDouble = false;
             Double[] doubleStore = new Double[1];
             // The quality array is all zeros and has one entry per value, so the native routine
             // can read it alongside the values.
             Int32[] quality = new Int32[values.Length];
-            Boolean hasDoubles = false;
+            Boolean useFlags = false;
             Double[] XYCoords = new Double[2];
             XYCoords[0] = XCoordinate;
             XYCoords[1] = YCoordinate;
             Int32 XYSize = XYCoords.Length;
             // Only the first four of the six coordinate slots are filled; the last two stay zero.
-            Int32[] zcoordinate = new Int32[6];
-            zcoordinate[0] = (Int32)cs; //format fo x y numbers
-            zcoordinate[1] = CoordinateID;   //user created ID for this series
-            zcoordinate[2] = (Int32)du; //English = 1, SI = 2, Deciaml degrees = 3, degrees minutes seconds = 4
-            zcoordinate[3] = (Int32)hd; //horizontal datum format settings
-            Int32 ZZZ = zcoordinate.Length;
+            Int32[] coordinateDescription = new Int32[6];
+            coordinateDescription[0] = (Int32)cs; //format fo x y numbers
+            coordinateDescription[1] = CoordinateID;   //user created ID for this series
+            coordinateDescription[2] = (Int32)du; //English = 1, SI = 2, Deciaml degrees = 3, degrees minutes seconds = 4
+            coordinateDescription[3] = (Int32)hd; //horizontal datum format settings
+            Int32 coordinateDescriptionSize = coordinateDescription.Length;
             // The offset is sent in whole minutes. An offset of -5 hours becomes -300.
-            Int32 _timeZoneOffSet = System.Convert.ToInt32(TimeZoneOffset.TotalMinutes);
+            Int32 timeZoneMinutes = System.Convert.ToInt32(TimeZoneOffset.TotalMinutes);
             
             //These variables are left over from the ZRRTSX function and not used for this methods.
-            Boolean nativeFlag = false;
-            Single nativeMissing = 0;
-            Int32 nativeUnits = 0;
-            Boolean resetAttributes = false;
-            Boolean compressionOff = false;
-            Int32 nativeSize = 0;    
+            Boolean compress = false;
+            Single baseValue = 0;
+            Int32 plan = 0;
+            Boolean useBaseValue = false;
+            Boolean highPrecision = false;
+            Int32 precision = 0;    
             Int32 status = 0;
 
             // Each string is followed by its length at the end of the argument list, in the same
             // order as the strings appear.
-            ZSRTSC(ref IFLTAB[0], path, DateString, TimeString, ref numberValues, ref hasSingle, ref values[0], ref doubleStore[0], ref quality[0], ref hasDoubles, dataUnits, dataType, ref XYCoords[0], ref XYSize, ref zcoordinate[0], ref ZZZ, SupplementalInformation, ref _timeZoneOffSet, TimeZoneName, ref nativeUnits, ref nativeFlag, ref nativeMissing, ref resetAttributes, ref compressionOff, ref nativeSize, ref status, path.Length, DateString.Length, TimeString.Length, dataUnits.Length, dataType.Length, SupplementalInformation.Length, TimeZoneName.Length);
+            ZSRTSC(ref IFLTAB[0], path, DateString, TimeString, ref numberValues, ref useDouble, ref values[0], ref doubleStore[0], ref quality[0], ref useFlags, dataUnits, dataType, ref XYCoords[0], ref XYSize, ref coordinateDescription[0], ref coordinateDescriptionSize, SupplementalInformation, ref timeZoneMinutes, TimeZoneName, ref plan, ref compress, ref baseValue, ref useBaseValue, ref highPrecision, ref precision, ref status, path.Length, DateString.Length, TimeString.Length, dataUnits.Length, dataType.Length, SupplementalInformation.Length, TimeZoneName.Length);
             switch (status)
             {
                 //zsrtsx return codes
@@ -452,32 +452,32 @@ namespace DSSIO
             Int32 numberValues = values.Length;
             // Here the doubles in values are passed in the second value buffer and singleStore is
             // only a one-element placeholder.
-            Boolean hasSingle = true;
+            Boolean useDouble = true;
             Single[] singleStore = new Single[1];
             Int32[] quality = new Int32[values.Length];
-            Boolean hasDoubles = false;
+            Boolean useFlags = false;
             Double[] XYCoords = new Double[2];
             XYCoords[0] = XCoordinate;
             XYCoords[1] = YCoordinate;
             Int32 XYSize = XYCoords.Length;
-            Int32[] zcoordinate = new Int32[6];
-            zcoordinate[0] = (Int32)cs; //format fo x y numbers
-            zcoordinate[1] = CoordinateID;   //user created ID for this series
-            zcoordinate[2] = (Int32)du; //English = 1, SI = 2, Deciaml degrees = 3, degrees minutes seconds = 4
-            zcoordinate[3] = (Int32)hd; //horizontal datum format settings
-            Int32 ZZZ = zcoordinate.Length;
-            Int32 _timeZoneOffSet = System.Convert.ToInt32(TimeZoneOffset.TotalMinutes);
+            Int32[] coordinateDescription = new Int32[6];
+            coordinateDescription[0] = (Int32)cs; //format fo x y numbers
+            coordinateDescription[1] = CoordinateID;   //user created ID for this series
+            coordinateDescription[2] = (Int32)du; //English = 1, SI = 2, Deciaml degrees = 3, degrees minutes seconds = 4
+            coordinateDescription[3] = (Int32)hd; //horizontal datum format settings
+            Int32 coordinateDescriptionSize = coordinateDescription.Length;
+            Int32 timeZoneMinutes = System.Convert.ToInt32(TimeZoneOffset.TotalMinutes);
             
             //These variables are left over from the ZRRTSX function and not used for this methods.
-            Boolean nativeFlag = false;
-            Single nativeMissing = 0;
-            Int32 nativeUnits = 0;
-            Boolean resetAttributes = false;
-            Boolean compressionOff = false;
-            Int32 nativeSize = 0;
+            Boolean compress = false;
+            Single baseValue = 0;
+            Int32 plan = 0;
+            Boolean useBaseValue = false;
+            Boolean highPrecision = false;
+            Int32 precision = 0;
             Int32 status = 0;
 
-            ZSRTSC(ref IFLTAB[0], path, DateString, TimeString, ref numberValues, ref hasSingle, ref singleStore[0], ref values[0], ref quality[0], ref hasDoubles, dataUnits, dataType, ref XYCoords[0], ref XYSize, ref zcoordinate[0], ref ZZZ, SupplementalInformation, ref _timeZoneOffSet, TimeZoneName, ref nativeUnits, ref nativeFlag, ref nativeMissing, ref resetAttributes, ref compressionOff, ref nativeSize, ref status, path.Length, DateString.Length, TimeString.Length, dataUnits.Length, dataType.Length, SupplementalInformation.Length, TimeZoneName.Length);
+            ZSRTSC(ref IFLTAB[0], path, DateString, TimeString, ref numberValues, ref useDouble, ref singleStore[0], ref values[0], ref quality[0], ref useFlags, dataUnits, dataType, ref XYCoords[0], ref XYSize, ref coordinateDescription[0], ref coordinateDescriptionSize, SupplementalInformation, ref timeZoneMinutes, TimeZoneName, ref plan, ref compress, ref baseValue, ref useBaseValue, ref highPrecision, ref precision, ref status, path.Length, DateString.Length, TimeString.Length, dataUnits.Length, dataType.Length, SupplementalInformation.Length, TimeZoneName.Length);
             switch (status)
             {
                 //zsrtsx return codes
@@ -518,10 +518,10 @@ namespace DSSIO
         public unsafe void WriteTimeSeriesIrregularComplete(String DSSPath, DateTime[] Dates, Single[] Values, String DataUnits, String DataType, Double XCoordinate, Double YCoordinate, String SupplementalInformation, String TimeZoneName, TimeSpan TimeZoneOffset, CoordinateSystems cs, HorizontalDatums hd, DatumUnits du, Int32 CoordinateID)
         {
             //most variables unused currently, but functions assumes they exist.
-            Boolean asXMLStructure = true; //unused always true
+            Boolean inFlag = true; //unused always true
             // Together with the float and double buffers, this flag tells the native routine which
             // buffer holds the data; this overload passes floats in Values.
-            Boolean isFloats = false;
+            Boolean useDouble = false;
             Int32 status = 0; 
 
             //convert from DateTime to julian days and minute offsets.
@@ -554,19 +554,18 @@ namespace DSSIO
             XY[0] = XCoordinate;
             XY[1] = YCoordinate;
             Int32 sizeof_XY = XY.Length;
-            // XYint is a one-element placeholder passed to the native call.
-            Int32[] XYint = new Int32[1];
-            bool intResetFlag = false;
-            Int32[] z = new Int32[6];
-            z[0] = (Int32)cs;
-            z[1] = CoordinateID;
-            z[2] = (Int32)du;
-            z[3] = (Int32)hd;
-            Int32 sizeof_z = z.Length;
-            Int32 TimeZoneOffSet = System.Convert.ToInt32(TimeZoneOffset.TotalMinutes);
+            Int32[] flags = new Int32[1];
+            bool useFlags = false;
+            Int32[] coordinateDescription = new Int32[6];
+            coordinateDescription[0] = (Int32)cs;
+            coordinateDescription[1] = CoordinateID;
+            coordinateDescription[2] = (Int32)du;
+            coordinateDescription[3] = (Int32)hd;
+            Int32 coordinateDescriptionSize = coordinateDescription.Length;
+            Int32 timeZoneMinutes = System.Convert.ToInt32(TimeZoneOffset.TotalMinutes);
 
             //DSS function call
-            ZSITSC(ref IFLTAB[0], DSSPath, ref offsetMinutes[0], ref Values[0], ref doubleValues[0], ref isFloats, ref nValues, ref initialJulianDay,  ref XYint[0], ref intResetFlag, DataUnits, DataType, ref XY[0], ref sizeof_XY, ref z[0], ref sizeof_z, SupplementalInformation, ref TimeZoneOffSet, TimeZoneName, ref asXMLStructure, ref status, DSSPath.Length, DataUnits.Length, DataType.Length, SupplementalInformation.Length, TimeZoneName.Length);
+            ZSITSC(ref IFLTAB[0], DSSPath, ref offsetMinutes[0], ref Values[0], ref doubleValues[0], ref useDouble, ref nValues, ref initialJulianDay,  ref flags[0], ref useFlags, DataUnits, DataType, ref XY[0], ref sizeof_XY, ref coordinateDescription[0], ref coordinateDescriptionSize, SupplementalInformation, ref timeZoneMinutes, TimeZoneName, ref inFlag, ref status, DSSPath.Length, DataUnits.Length, DataType.Length, SupplementalInformation.Length, TimeZoneName.Length);
 
             switch (status)
             {
@@ -602,9 +601,9 @@ namespace DSSIO
         public unsafe void WriteTimeSeriesIrregularComplete(String DSSPath, DateTime[] Dates, Double[] Values, String DataUnits, String DataType, Double XCoordinate, Double YCoordinate, String SupplementalInformation, String TimeZoneName, TimeSpan TimeZoneOffset, CoordinateSystems cs, HorizontalDatums hd, DatumUnits du, Int32 CoordinateID)
         {
             //most variables unused currently, but functions assumes they exist.
-            Boolean asXMLStructure = true; //unused always true
+            Boolean inFlag = true; //unused always true
             // This overload passes doubles in Values, and singleValues is only a placeholder.
-            Boolean isFloats = true;
+            Boolean useDouble = true;
             Int32 status = 0; 
 
             //convert from DateTime to julian days and minute offsets.
@@ -631,18 +630,18 @@ namespace DSSIO
             XY[0] = XCoordinate;
             XY[1] = YCoordinate;
             Int32 sizeof_XY = XY.Length;
-            Int32[] XYint = new Int32[1] ;
-            bool intResetFlag = false;
-            Int32[] z = new Int32[6];
-            z[0] = (Int32)cs;
-            z[1] = CoordinateID;
-            z[2] = (Int32)du;
-            z[3] = (Int32)hd;
-            Int32 sizeof_z = z.Length;
-            Int32 TimeZoneOffSet = System.Convert.ToInt32(TimeZoneOffset.TotalMinutes);
+            Int32[] flags = new Int32[1] ;
+            bool useFlags = false;
+            Int32[] coordinateDescription = new Int32[6];
+            coordinateDescription[0] = (Int32)cs;
+            coordinateDescription[1] = CoordinateID;
+            coordinateDescription[2] = (Int32)du;
+            coordinateDescription[3] = (Int32)hd;
+            Int32 coordinateDescriptionSize = coordinateDescription.Length;
+            Int32 timeZoneMinutes = System.Convert.ToInt32(TimeZoneOffset.TotalMinutes);
 
             //DSS function call
-            ZSITSC(ref IFLTAB[0], DSSPath, ref offsetMinutes[0], ref singleValues[0], ref Values[0], ref isFloats, ref nValues, ref initialJulianDay,  ref XYint[0], ref intResetFlag, DataUnits, DataType, ref XY[0], ref sizeof_XY, ref z[0], ref sizeof_z, SupplementalInformation, ref TimeZoneOffSet, TimeZoneName, ref asXMLStructure, ref status, DSSPath.Length, DataUnits.Length, DataType.Length, SupplementalInformation.Length, TimeZoneName.Length);
+            ZSITSC(ref IFLTAB[0], DSSPath, ref offsetMinutes[0], ref singleValues[0], ref Values[0], ref useDouble, ref nValues, ref initialJulianDay,  ref flags[0], ref useFlags, DataUnits, DataType, ref XY[0], ref sizeof_XY, ref coordinateDescription[0], ref coordinateDescriptionSize, SupplementalInformation, ref timeZoneMinutes, TimeZoneName, ref inFlag, ref status, DSSPath.Length, DataUnits.Length, DataType.Length, SupplementalInformation.Length, TimeZoneName.Length);
 
             switch (status)
             {
