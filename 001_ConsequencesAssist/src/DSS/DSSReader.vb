@@ -120,11 +120,11 @@ Public Class DSSReader
         Dim numberOfDataPoints As Integer = 0
         Dim datatype As String = ""
         Dim units As String = ""
-        Dim startDateTime As String = ""
-        Dim endDateTime As String = ""
+        Dim label As String = ""
+        Dim xType As String = ""
 
-        Dim timelibrary As String = ""
-        Dim quality As String = ""
+        Dim dataUnits As String = ""
+        Dim yUnits As String = ""
         ' The count and type filled here size every buffer and choose the branch below.
         _dss.PathDataType(path, numberOfDataPoints, datatype)
 
@@ -140,8 +140,8 @@ Public Class DSSReader
             ' The label carries a trailing space and must match the type string from PathDataType
             ' exactly.
             Case "PD "
-                _dss.ReadPairedDataSingle(path, xvalues, values, startDateTime, endDateTime, units,
-                                          datatype, quality)
+                _dss.ReadPairedDataSingle(path, xvalues, values, label, xType, units,
+                                          datatype, yUnits)
 
                 ' The Single constructor copies both arrays into new Double arrays.
                 Return New PairedData(xvalues, values)
@@ -157,9 +157,9 @@ Public Class DSSReader
                 Dim xdblvalues(numberOfDataPoints) As Double
 
 
-                _dss.ReadPairedDataDouble(path, xdblvalues, dblvalues, startDateTime, endDateTime,
+                _dss.ReadPairedDataDouble(path, xdblvalues, dblvalues, label, xType,
                                           units,
-                                          datatype, quality)
+                                          datatype, yUnits)
                 ' The Double constructor keeps these arrays as they are, without copying them.
                 Return New PairedData(xdblvalues, dblvalues)
 #End Region
@@ -237,7 +237,7 @@ Public Class DSSReader
                 If eint > 0 Then numberOfDataPoints = (lastvalue - firstvalue).TotalMinutes / eint + 1
                 Dim bdate As Date = firstvalue.AddMinutes(-1)
 
-                _dss.ReadTimeSeries(path1, bdate, numberOfDataPoints, values, datatype, timelibrary)
+                _dss.ReadTimeSeries(path1, bdate, numberOfDataPoints, values, datatype, dataUnits)
 
                 ' bdate is one minute before the first value, so that the read starts on the next
                 ' interval boundary; the TSR starts on the first value and uses eint as its step
@@ -314,7 +314,7 @@ Public Class DSSReader
                 If eint > 0 Then numberOfDataPoints = (lastvalue - firstvalue).TotalMinutes / eint + 1
                 Dim bdate As Date = firstvalue.AddMinutes(-1)
 
-                _dss.ReadTimeSeries(path1, bdate, numberOfDataPoints, values, datatype, timelibrary)
+                _dss.ReadTimeSeries(path1, bdate, numberOfDataPoints, values, datatype, dataUnits)
 
                 Return New TSR(values, firstvalue, eint)
 #End Region
@@ -341,7 +341,7 @@ Public Class DSSReader
                 ' Missing values or records with some data found still fill the buffers; any other
                 ' failed read is raised.
                 Try
-                    _dss.ReadTimeSeriesIrregular(path1, itsvalues, itstimes, datatype, timelibrary)
+                    _dss.ReadTimeSeriesIrregular(path1, itsvalues, itstimes, datatype, dataUnits)
                 Catch ex As Exception
                     If Not ex.Message.StartsWith("Some missing data") AndAlso Not ex.Message.StartsWith("Missing record") Then Throw
                 End Try

@@ -46,21 +46,17 @@ Namespace DSS
                 Dim pop2 As Double = _values(i)
                 Dim pop1 As Double = _values(i + 1)
                 Dim t2 As Date = (_times(i))
-                Dim delteTimet1 As TimeSpan = _times(0) - t2
+                Dim deltaTimet1 As TimeSpan = _times(0) - t2
                 Dim t1 As Date = (_times(i + 1))
-                Dim delteTimet2 As TimeSpan = _times(0) - t1
+                Dim deltaTimet2 As TimeSpan = _times(0) - t1
                 Dim dattime As TimeSpan = time - t2
 
                 ' Converting Double to Int32 rounds minutes to the nearest integer, with ties going
                 ' to even; values keep their fractions.
                 Dim datin As Int32 = dattime.TotalMinutes
-                Dim xin As Int32 = delteTimet1.TotalMinutes
-                Dim yin As Int32 = delteTimet2.TotalMinutes
-                Dim y2in As Double = pop2
-                Dim y1in As Double = pop1
-                Dim result As Single = interpolate(datin, xin, yin, y2in, y1in)
-                pop1 = y1in
-                pop2 = y2in
+                Dim xin As Int32 = deltaTimet1.TotalMinutes
+                Dim yin As Int32 = deltaTimet2.TotalMinutes
+                Dim result As Single = interpolate(datin, xin, yin, pop2, pop1)
 
                 Return result
 

@@ -55,8 +55,7 @@ Namespace DSS
 
         ReadOnly Property getend As Date
             Get
-                Dim d As Date = _start
-                Return d.AddMinutes(_timestep * _recordlength)
+                Return _start.AddMinutes(_timestep * _recordlength)
             End Get
         End Property
 
@@ -74,11 +73,9 @@ Namespace DSS
         ''' </summary>
         Function getvalue(ByRef t As Date)
 
-            Dim gettime As Date = t
-
             Dim val As Double = 0
 
-            If gettime < _start Then
+            If t < _start Then
                 MsgBox("time supplied is before the start time", , "date time issues")
             ElseIf (getend < t) Then
                 MsgBox("time supplied is after the end time", , "date time issues")
@@ -154,7 +151,6 @@ Namespace DSS
         Public Function FindTimeOfMax() As Date
             Dim max As Single = 0
             Dim i As Int32 = 0
-            Convert.ChangeType(max, getvalues(0).GetType)
             max = getvalues(0)
             For j = 1 To getvalues.Length - 1
                 If getvalues(j) > max Then
@@ -171,7 +167,6 @@ Namespace DSS
         Public Function FindTimeOfMin() As Date
             Dim min As Single = 0
             Dim id As Int32 = 0
-            Convert.ChangeType(min, getvalues(0).GetType)
             min = getvalues(0)
             For j = 1 To getvalues.Length - 1
                 If getvalues(j) < min Then
@@ -188,7 +183,6 @@ Namespace DSS
         ''' </summary>
         Public Function FindMax()
             Dim max As Single = 0
-            Convert.ChangeType(max, getvalues(0).GetType)
             max = getvalues(0)
             For j = 1 To getvalues.Length - 1
                 If getvalues(j) > max Then
@@ -200,7 +194,6 @@ Namespace DSS
 
         Public Function FindMin()
             Dim min As Single = 0
-            Convert.ChangeType(min, getvalues(0).GetType)
             min = getvalues(0)
             For j = 1 To getvalues.Length - 1
                 If getvalues(j) < min Then
