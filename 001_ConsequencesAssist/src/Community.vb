@@ -65,9 +65,8 @@ Public Class Community
 
     End Sub
     Public Sub printcurve(ByVal maxhouseholds As Integer)
-        Dim test As Integer = _warned.Keys.Max
         Dim warningcount As Integer = 0
-        For zz = 0 To test
+        For zz = 0 To _warned.Keys.Max
             If _warned.ContainsKey(zz) Then
                 warningcount += _warned(zz)
             End If

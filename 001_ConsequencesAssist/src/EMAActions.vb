@@ -147,15 +147,15 @@ Public Class EMAActions
         Next
     End Sub
     Private Sub RemoveBroadcastAndIndirectFactors(community As Community, broadcastsystemindex As Integer)
-        Dim pointsandoutdatatable As New List(Of PointD)
+        Dim householdpoints As New List(Of PointD)
         For zz = 0 To _community.GetHouseholdList.Count - 1
-            pointsandoutdatatable.Add(_community.GetHouseholdList(zz).GetPath(0))
+            householdpoints.Add(_community.GetHouseholdList(zz).GetPath(0))
         Next
         Dim housesInEmergency As Integer()
 
         ' Results line up with the household list by position, and -1 marks a household outside
         ' the region.
-        housesInEmergency = _broadcastregions(broadcastsystemindex).OptimizedPointInPolygonsGDI(New PointFeatures(pointsandoutdatatable.ToArray), 4000, 4000, 2)
+        housesInEmergency = _broadcastregions(broadcastsystemindex).OptimizedPointInPolygonsGDI(New PointFeatures(householdpoints.ToArray), 4000, 4000, 2)
         For zz = 0 To housesInEmergency.Count - 1
             If Not housesInEmergency(zz) = -1 Then
                 ' The values removed must equal those added at the start, or Household throws.
@@ -165,13 +165,13 @@ Public Class EMAActions
         Next
     End Sub
     Private Sub SetBroadcastAndIndirectFactors(community As Community, broadcastsystemindex As Integer)
-        Dim pointsandoutdatatable As New List(Of PointD)
+        Dim householdpoints As New List(Of PointD)
         For zz = 0 To _community.GetHouseholdList.Count - 1
-            pointsandoutdatatable.Add(_community.GetHouseholdList(zz).GetPath(0))
+            householdpoints.Add(_community.GetHouseholdList(zz).GetPath(0))
         Next
         Dim housesInEmergency As Integer()
 
-        housesInEmergency = _broadcastregions(broadcastsystemindex).OptimizedPointInPolygonsGDI(New PointFeatures(pointsandoutdatatable.ToArray), 4000, 4000, 2)
+        housesInEmergency = _broadcastregions(broadcastsystemindex).OptimizedPointInPolygonsGDI(New PointFeatures(householdpoints.ToArray), 4000, 4000, 2)
         For zz = 0 To housesInEmergency.Count - 1
             If Not housesInEmergency(zz) = -1 Then
                 community.GetHouseholdList(zz).SetBroadcastFactor = _warningSystems(broadcastsystemindex).BroadCastFactor

@@ -23,13 +23,13 @@ Public Class WarningDiffusionSystem
     Private _duration As Integer 'Minutes
     Public Sub New(ByVal name As String, wis As WarningIssuanceScenario,
                    offset As Integer, broadcastregionshppath As String,
-                   b As Double, c As Double, useduration As Boolean, Optional ByVal duration As Integer = 0)
+                   broadcastfactor As Double, indirectfactor As Double, useduration As Boolean, Optional ByVal duration As Integer = 0)
         _name = name
         _WarningIssuanceScenario = wis
         _offset = offset 'minutes
         _BroadCastRegion = broadcastregionshppath
-        _BroadCastFactor = b
-        _IndirectFactor = c
+        _BroadCastFactor = broadcastfactor
+        _IndirectFactor = indirectfactor
         _UseDuration = useduration
         _duration = duration
     End Sub

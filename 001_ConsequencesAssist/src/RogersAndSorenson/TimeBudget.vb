@@ -86,61 +86,60 @@ Namespace RogersAndSorenson
         ''' now. A share going from 50 to 49.5 gives 0.01, and a rise gives a negative value.
         ''' </summary>
         Public Function GetMarginalChangeInActivities(ByVal MinuteofDay As Integer) As Activities
-            Dim prevActivity As Activities = Me.GetActivityiesatTimet(MinuteofDay)
+            Dim currentActivity As Activities = Me.GetActivityiesatTimet(MinuteofDay)
             ' The next minute wraps through Mod, so minute 1439 is compared with minute 0.
-            Dim actCurrent As Activities = Me.GetActivityiesatTimet(MinuteofDay + 1)
-            Dim marginalChange As New Activities
+            Dim nextActivity As Activities = Me.GetActivityiesatTimet(MinuteofDay + 1)
+            Dim denominators As New Activities
             'if any of the values are zero then adjust the time budget by ad hoc to keep from dividing by zero in the equations below. This adhoc effects at most 1 activity.
             'first make sure that each percent is greater than zero, and then check to make sure that the sum of primary activities exceeds 1 percent
-            With marginalChange
-                ' Here marginalChange holds only the denominators. A zero share is raised to a
-                ' tiny positive value so the division below stays finite, and a share that is zero
-                ' in both minutes yields 0.
-                If prevActivity.homeAsleep <= 0 Then
+            With denominators
+                ' A zero share is raised to a tiny positive value so the division below stays
+                ' finite, and a share that is zero in both minutes yields 0.
+                If currentActivity.homeAsleep <= 0 Then
                     .homeAsleep = 0.0000000000000000000000001
                 Else
-                    .homeAsleep = prevActivity.homeAsleep
+                    .homeAsleep = currentActivity.homeAsleep
                 End If
-                If prevActivity.indoors <= 0 Then
+                If currentActivity.indoors <= 0 Then
                     .indoors = 0.0000000000000000000000001
                 Else
-                    .indoors = prevActivity.indoors
+                    .indoors = currentActivity.indoors
                 End If
-                If prevActivity.inTransit <= 0 Then
+                If currentActivity.inTransit <= 0 Then
                     .inTransit = 0.0000000000000000000000001
                 Else
-                    .inTransit = prevActivity.inTransit
+                    .inTransit = currentActivity.inTransit
                 End If
-                If prevActivity.workingShopping <= 0 Then
+                If currentActivity.workingShopping <= 0 Then
                     .workingShopping = 0.0000000000000000000000001
                 Else
-                    .workingShopping = prevActivity.workingShopping
+                    .workingShopping = currentActivity.workingShopping
                 End If
-                If prevActivity.watchingTV <= 0 Then
+                If currentActivity.watchingTV <= 0 Then
                     .watchingTV = 0.0000000000000000000000001
                 Else
-                    .watchingTV = prevActivity.watchingTV
+                    .watchingTV = currentActivity.watchingTV
                 End If
-                If prevActivity.listeningToRadio <= 0 Then
+                If currentActivity.listeningToRadio <= 0 Then
                     .listeningToRadio = 0.0000000000000000000000001
                 Else
-                    .listeningToRadio = prevActivity.listeningToRadio
+                    .listeningToRadio = currentActivity.listeningToRadio
                 End If
-                If prevActivity.outdoors <= 0 Then
+                If currentActivity.outdoors <= 0 Then
                     .outdoors = 0.0000000000000000000000001
                 Else
-                    .outdoors = prevActivity.outdoors
+                    .outdoors = currentActivity.outdoors
                 End If
             End With
 
-            With prevActivity
-                Return New Activities() With {.homeAsleep = ((prevActivity.homeAsleep - actCurrent.homeAsleep) / marginalChange.homeAsleep),
-                                           .indoors = ((prevActivity.indoors - actCurrent.indoors) / marginalChange.indoors),
-                                           .outdoors = ((prevActivity.outdoors - actCurrent.outdoors) / marginalChange.outdoors),
-                                           .inTransit = ((prevActivity.inTransit - actCurrent.inTransit) / marginalChange.inTransit),
-                                           .watchingTV = ((prevActivity.watchingTV - actCurrent.watchingTV) / marginalChange.watchingTV),
-                                           .workingShopping = (prevActivity.workingShopping - actCurrent.workingShopping) / marginalChange.workingShopping,
-                                           .listeningToRadio = ((prevActivity.listeningToRadio - actCurrent.listeningToRadio) / marginalChange.listeningToRadio)}
+            With currentActivity
+                Return New Activities() With {.homeAsleep = ((currentActivity.homeAsleep - nextActivity.homeAsleep) / denominators.homeAsleep),
+                                           .indoors = ((currentActivity.indoors - nextActivity.indoors) / denominators.indoors),
+                                           .outdoors = ((currentActivity.outdoors - nextActivity.outdoors) / denominators.outdoors),
+                                           .inTransit = ((currentActivity.inTransit - nextActivity.inTransit) / denominators.inTransit),
+                                           .watchingTV = ((currentActivity.watchingTV - nextActivity.watchingTV) / denominators.watchingTV),
+                                           .workingShopping = (currentActivity.workingShopping - nextActivity.workingShopping) / denominators.workingShopping,
+                                           .listeningToRadio = ((currentActivity.listeningToRadio - nextActivity.listeningToRadio) / denominators.listeningToRadio)}
             End With
         End Function
         ''' <summary>

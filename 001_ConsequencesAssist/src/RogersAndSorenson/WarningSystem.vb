@@ -79,8 +79,7 @@ Namespace RogersAndSorenson
             Dim path As String = directory + "\parameterfiles\WarningSystems\" & curveType & ".txt"
             'maybe the time budget should be an input parameter so we could test sensitivities and explore alternative budgets...
             Call Me.ReadWarningSystemfile(path)
-            Dim timebudget As New TimeBudget()
-            _t = timebudget
+            _t = New TimeBudget()
         End Sub
         ''' <summary>
         ''' The row starting "home asleep" is a header, and the next line holds the seven
