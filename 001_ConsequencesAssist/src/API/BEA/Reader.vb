@@ -23,8 +23,7 @@ Namespace API.BEA
             Dim URL As String = root & "?&UserID=" & USERID & "&method=GetParameterValues&datasetname=RegionalData&ParameterName=KeyCode&ResultFormat=XML&"
             Dim WC As New WebClient
             Dim stream As New System.IO.MemoryStream(WC.DownloadData(URL))
-            Dim XD As New XDocument
-            XD = XDocument.Load(stream)
+            Dim XD As XDocument = XDocument.Load(stream)
             Dim temp = XD.Descendants("ParamValue").Where(Function(t) t.Attribute("KeyCode") = key.ToString).SingleOrDefault
             Return temp.Attribute("Description").Value
         End Function
@@ -36,8 +35,7 @@ Namespace API.BEA
             Dim URL As String = root & "?&UserID=" & USERID & "&method=GetParameterValues&datasetname=NIPA&ParameterName=TableID&ResultFormat=XML&"
             Dim WC As New WebClient
             Dim stream As New System.IO.MemoryStream(WC.DownloadData(URL))
-            Dim XD As New XDocument
-            XD = XDocument.Load(stream)
+            Dim XD As XDocument = XDocument.Load(stream)
             Dim tableid As String = key.TableID.ToString
             Dim temp = XD.Descendants("ParamValue").Where(Function(t) t.Attribute("TableID") = tableid).SingleOrDefault
             key.Description = temp.Attribute("Description").Value
@@ -51,8 +49,7 @@ Namespace API.BEA
             Dim URL As String = root & "?&UserID=" & USERID & "&method=GetParameterValues&datasetname=NIPA&ParameterName=TableID&ResultFormat=XML&"
             Dim WC As New WebClient
             Dim stream As New System.IO.MemoryStream(WC.DownloadData(URL))
-            Dim XD As New XDocument
-            XD = XDocument.Load(stream)
+            Dim XD As XDocument = XDocument.Load(stream)
             Dim output As New List(Of TableItems)
             Dim temp = XD.Descendants("ParamValue").ToList
 
@@ -70,8 +67,7 @@ Namespace API.BEA
             Dim URL As String = root & "?&UserID=" & USERID & "&method=GetParameterValues&datasetname=RegionalData&ParameterName=KeyCode&ResultFormat=XML&"
             Dim WC As New WebClient
             Dim stream As New System.IO.MemoryStream(WC.DownloadData(URL))
-            Dim XD As New XDocument
-            XD = XDocument.Load(stream)
+            Dim XD As XDocument = XDocument.Load(stream)
             Dim output As New List(Of String)
             For Each key In [Enum].GetValues(GetType(KeyCodes))
                 Dim KeyCode As KeyCodes = key
@@ -88,22 +84,21 @@ Namespace API.BEA
             Dim URL As String = root & "?&UserID=" & USERID & "&method=GetData&datasetname=" & dataset.ToString & "&KeyCode=" & key.ToString & "&GeoFIPS=" & geofips & "&Year=" & year & "&ResultFormat=XML&"
             Dim WC As New WebClient
             Dim stream As New System.IO.MemoryStream(WC.DownloadData(URL))
-            Dim XD As New XDocument
-            XD = XDocument.Load(stream)
+            Dim XD As XDocument = XDocument.Load(stream)
             Dim headers As New List(Of String)
             ' Dimensions supply the column names. Each Data element must carry one attribute per
             ' name.
-            Dim keycodes As List(Of XElement) = XD.Descendants("Dimensions").ToList
+            Dim dimensions As List(Of XElement) = XD.Descendants("Dimensions").ToList
             Dim data As List(Of XElement) = XD.Descendants("Data").ToList
             Dim numberofrows As Integer = data.Count
-            Dim numberofcol As Integer = keycodes.Count
+            Dim numberofcol As Integer = dimensions.Count
             Dim types As New List(Of Type)
             Dim output As New List(Of Array)
             ' With zero Data rows, numberofrows - 1 is -1 and every array is empty, so the result
             ' has headers but no values.
             For i = 0 To numberofcol - 1
-                headers.Add(keycodes(i).Attribute("Name").Value)
-                Select Case keycodes(i).Attribute("DataType").Value
+                headers.Add(dimensions(i).Attribute("Name").Value)
+                Select Case dimensions(i).Attribute("DataType").Value
                     Case "string"
                         types.Add(GetType(String))
                         Dim temp(numberofrows - 1) As String
@@ -144,18 +139,17 @@ Namespace API.BEA
             Dim URL As String = root & "?&UserID=" & USERID & "&method=GetData&datasetname=" & dataset.ToString & "&TableID=" & table.TableID.ToString & "&Frequency=" & freq & "&Year=" & year & "&ShowMillions=" & showmillions & "&ResultFormat=XML&"
             Dim WC As New WebClient
             Dim stream As New System.IO.MemoryStream(WC.DownloadData(URL))
-            Dim XD As New XDocument
-            XD = XDocument.Load(stream)
+            Dim XD As XDocument = XDocument.Load(stream)
             Dim headers As New List(Of String)
-            Dim keycodes As List(Of XElement) = XD.Descendants("Dimensions").ToList
+            Dim dimensions As List(Of XElement) = XD.Descendants("Dimensions").ToList
             Dim data As List(Of XElement) = XD.Descendants("Data").ToList
             Dim numberofrows As Integer = data.Count
-            Dim numberofcol As Integer = keycodes.Count
+            Dim numberofcol As Integer = dimensions.Count
             Dim types As New List(Of Type)
             Dim output As New List(Of Array)
             For i = 0 To numberofcol - 1
-                headers.Add(keycodes(i).Attribute("Name").Value)
-                Select Case keycodes(i).Attribute("DataType").Value
+                headers.Add(dimensions(i).Attribute("Name").Value)
+                Select Case dimensions(i).Attribute("DataType").Value
                     Case "string"
                         types.Add(GetType(String))
                         Dim temp(numberofrows - 1) As String

@@ -10,7 +10,7 @@ Namespace API.BLS
         ''' exactly as the series ID expects.
         ''' </summary>
         Public Function GetStateAndCountyEmploymentandWages(ByVal SeasonalAdjustment As Boolean, ByVal areacode As String, ByVal datatype As String, ByVal size As String, ByVal ownership As String, ByVal industrycode As String)
-            Dim URL As String = "http://api.bls.gov/publicAPI/v1/timeseries/data/EN"
+            Dim URL As String = root & "EN"
             If SeasonalAdjustment = True Then
                 URL = URL & "S"
             Else

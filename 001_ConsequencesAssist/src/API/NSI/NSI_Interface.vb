@@ -198,7 +198,6 @@ Namespace API.NSI
             MS.Dispose()
             ' A response whose success flag is false raises NSI_Exception instead of returning.
             If Not CBool(NSIStats.success) Then Throw New NSI_Exception("Result was not Successful")
-            MS.Dispose()
             Return NSIStats
         End Function
 

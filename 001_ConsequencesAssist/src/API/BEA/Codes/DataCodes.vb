@@ -13,8 +13,8 @@ Namespace API.BEA.Codes
         Private _data As List(Of Array)
         Private _descriptions As List(Of String)
         Private _NAICScode As List(Of String)
-        Public Sub New(ByVal d As List(Of Array), ByVal desc As List(Of String), ByVal code As List(Of String), ByVal year As String, ByVal sectors As String, ByVal tabletype As String)
-            _data = d
+        Public Sub New(ByVal data As List(Of Array), ByVal desc As List(Of String), ByVal code As List(Of String), ByVal year As String, ByVal sectors As String, ByVal tabletype As String)
+            _data = data
             _descriptions = desc
             _NAICScode = code
             _year = year

@@ -17,9 +17,9 @@ Namespace API.BLS.CSV
             _Year = CStr(year)
             ' GetData's result is the address downloaded below. The download is synchronous, so
             ' the constructor blocks until the whole file arrives.
-            Dim Data As String = BLS.GetData(_Year, _Quarter, _FIPSCode, "area")
+            Dim url As String = BLS.GetData(_Year, _Quarter, _FIPSCode, "area")
             Dim WC As New System.Net.WebClient
-            BuildOwnershipList(WC.DownloadString(Data))
+            BuildOwnershipList(WC.DownloadString(url))
         End Sub
         Function GetDataTable(ByVal IndustryCodes As List(Of String)) As DataTable
             Dim DT As New DataTable

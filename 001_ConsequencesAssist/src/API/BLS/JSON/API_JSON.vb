@@ -19,7 +19,7 @@ Namespace API.BLS.JSON
             Dim PeriodName(Length) As String
             Dim Year(Length) As Integer
             Dim Value(Length) As Integer
-            Dim footnoes(Length) As String
+            Dim footnotes(Length) As String
             For i = 0 To Length - 1
                 PeriodName(i) = Results.series(0).data(i).periodName
                 Year(i) = Results.series(0).data(i).year
@@ -27,15 +27,15 @@ Namespace API.BLS.JSON
                 ' Only the first footnote's text is kept; a point without footnotes gets an empty
                 ' string.
                 If Results.series(0).data(i).footnotes.Count <> 0 Then
-                    footnoes(i) = Results.series(0).data(i).footnotes(0).text
+                    footnotes(i) = Results.series(0).data(i).footnotes(0).text
                 Else
-                    footnoes(i) = ""
+                    footnotes(i) = ""
                 End If
             Next
             Values.Add(PeriodName)
             Values.Add(Year)
             Values.Add(Value)
-            Values.Add(footnoes)
+            Values.Add(footnotes)
             Return Values
 
         End Function
