@@ -141,22 +141,22 @@ Partial Public Class ComboBoxWithBrowser
     'control events
     Private Sub Browse(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Browser.Click
 
-        Dim Browser As New OpenFileDialog()
-        Browser.Filter = _filter
-        Browser.Multiselect = False
-        Browser.Title = _title
-        Browser.CheckFileExists = _FileExists
-        Browser.ShowDialog()
+        Dim ofd As New OpenFileDialog()
+        ofd.Filter = _filter
+        ofd.Multiselect = False
+        ofd.Title = _title
+        ofd.CheckFileExists = _FileExists
+        ofd.ShowDialog()
         ' FileName stays empty when the dialog is cancelled.
-        If Not Browser.FileName = "" Then
+        If Not ofd.FileName = "" Then
             ' When this is True, ValidShapeTypes must be set before browsing, because Contains is
             ' called on that list.
             If _validateToShapeType Then
                 'validate inputted shapefile
-                If IO.Path.GetExtension(Browser.FileName) = ".shp" Then
-                    Dim check As New ShapefileReader(Browser.FileName)
+                If IO.Path.GetExtension(ofd.FileName) = ".shp" Then
+                    Dim check As New ShapefileReader(ofd.FileName)
                     If _ValidShapetypes.Contains(check.ShapeType) Then
-                        updateListFromBrowser(Browser.FileName)
+                        updateListFromBrowser(ofd.FileName)
                     Else
                         MsgBox("The selected shapefile was not of the proper type")
                     End If
@@ -165,9 +165,9 @@ Partial Public Class ComboBoxWithBrowser
                 End If
             Else
                 ' FileSelectionMade is raised only when shape validation is off.
-                RaiseEvent FileSelectionMade(Browser.FileName)
-                If Not Browser.FileName = "" Then
-                    updateListFromBrowser(Browser.FileName)
+                RaiseEvent FileSelectionMade(ofd.FileName)
+                If Not ofd.FileName = "" Then
+                    updateListFromBrowser(ofd.FileName)
                 End If
             End If
         End If

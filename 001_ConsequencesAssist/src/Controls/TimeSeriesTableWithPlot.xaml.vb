@@ -50,7 +50,7 @@ Namespace Controls
         ''' grid binding, controller and plot model from being rebuilt, which would drop the current
         ''' series.
         ''' </summary>
-        Private Sub MonotonicUTableWithPlot_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+        Private Sub TimeSeriesTableWithPlot_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
 
 
             'Assigns the data to the grids.
@@ -196,25 +196,25 @@ Namespace Controls
         End Sub
 
         Private _IsLoaded As Boolean = False
-        Private Sub DayWarningCurveDataGrid_CellEditEnding(ByVal sender As Object, ByVal e As System.Windows.Controls.DataGridCellEditEndingEventArgs) Handles CurveDataGrid.CellEditEnding
+        Private Sub CurveDataGrid_CellEditEnding(ByVal sender As Object, ByVal e As System.Windows.Controls.DataGridCellEditEndingEventArgs) Handles CurveDataGrid.CellEditEnding
             _CellChanged = True
             PlotGrid()
         End Sub
 
-        Private Sub DayWarningCurveDataGrid_DatePasted() Handles CurveDataGrid.DataPasted
+        Private Sub CurveDataGrid_DataPasted() Handles CurveDataGrid.DataPasted
             PlotGrid()
         End Sub
 
-        Private Sub DayWarningCurveDataGrid_RowsAdded() Handles CurveDataGrid.RowsAdded
+        Private Sub CurveDataGrid_RowsAdded() Handles CurveDataGrid.RowsAdded
             PlotGrid()
         End Sub
 
-        Private Sub DayWarningCurveDataGrid_AddingNewItem(sender As Object, e As AddingNewItemEventArgs) Handles CurveDataGrid.AddingNewItem
+        Private Sub CurveDataGrid_AddingNewItem(sender As Object, e As AddingNewItemEventArgs) Handles CurveDataGrid.AddingNewItem
             ' The rows are held as Object, so the grid is told what a new row is.
             e.NewItem = New CurveRow
         End Sub
 
-        Private Sub DayWarningCurveDataGrid_RowsDeleted() Handles CurveDataGrid.RowsDeleted
+        Private Sub CurveDataGrid_RowsDeleted() Handles CurveDataGrid.RowsDeleted
             ' Keeps at least one row in the table, so the user always has a row to edit.
             If Me.CurveDataGrid.Items.Count = 0 Then Me.CurveData.Add(New CurveRow)
             PlotGrid()

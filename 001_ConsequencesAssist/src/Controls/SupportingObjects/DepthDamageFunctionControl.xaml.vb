@@ -164,7 +164,7 @@ Namespace Controls.SupportingObjects
             MessageOut = ""
 
             ' Local variable
-            Dim TmpX(), TmpLeftZ(), TmpRightZ(), TmpSigma() As Single
+            Dim TmpX(), TmpLeftZ(), TmpRightZ(), TmpMin() As Single
 
             ' The selected index, not the visible columns, decides which columns are read and
             ' which distribution type is built.
@@ -203,7 +203,7 @@ Namespace Controls.SupportingObjects
                     Try
                         TmpX = TablePlot.GetColumn(0)
                         TmpLeftZ = TablePlot.GetColumn(1)
-                        TmpSigma = TablePlot.GetColumn(2)
+                        TmpMin = TablePlot.GetColumn(2)
                         TmpRightZ = TablePlot.GetColumn(3)
                     Catch ex As Exception
                         ' Something went wrong
@@ -215,7 +215,7 @@ Namespace Controls.SupportingObjects
                     For I = 0 To TmpLeftZ.Count - 1
                         ' The arguments are columns 2, 3 and 1 in that order: min, max, then
                         ' central value.
-                        TmpCDS(I) = New Statistics.Triangular(TmpSigma(I), TmpRightZ(I), TmpLeftZ(I))
+                        TmpCDS(I) = New Statistics.Triangular(TmpMin(I), TmpRightZ(I), TmpLeftZ(I))
                     Next
                     ' build the new object
                     Try

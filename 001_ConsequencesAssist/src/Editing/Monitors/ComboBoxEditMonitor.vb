@@ -24,7 +24,6 @@ Namespace Editing.Monitors
             ' there may be a more elegant way to detect if the control value has been changed
             ' programmatically but this works for present
             _programmatic = True
-            Dim _selectedindex As Integer = _control.SelectedIndex
             Select Case action.ActionType
                 Case EditActionType.Selection
                     ' IndexOf returns -1 when action.Data is not in Items, and SelectedIndex -1
@@ -44,7 +43,6 @@ Namespace Editing.Monitors
             ' there may be a more elegant way to detect if the control value has been changed
             ' programmatically but this works for present
             _programmatic = True
-            Dim _SelectedIndex As Integer = _control.SelectedIndex
             Select Case action.ActionType
                 Case EditActionType.Selection
                     _control.SelectedIndex = _control.Items.IndexOf(action.Data)
